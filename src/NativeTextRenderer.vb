@@ -677,7 +677,7 @@ As Boolean
 
         charHeight = NativeTextRenderer.GetCharHeight(ft1, "A")
 
-        Do While Math.Abs(font.Size - charHeight) > 0.001 And iStep < 10
+        Do While System.Math.Abs(font.Size - charHeight) > 0.001 And iStep < 10
             faktor = font.Size / charHeight
             fontSize = fontSize * faktor
             charHeight = NativeTextRenderer.GetCharHeight(New Font(font.FontFamily.Name, fontSize, font.Style), "A")
@@ -735,10 +735,10 @@ As Boolean
         ' Math.Round rounds halves to even, so a height of -12.5 becomes -12. A True attribute
         ' converts to a nonzero value, which GDI treats as set. The same angle is used for
         ' escapement and orientation.
-        Return CreateFont(CType(Math.Round(height), Integer), _
-               CType(Math.Round(width), Integer), _
-                CType(Math.Round(rotation), Integer), _
-                CType(Math.Round(rotation), Integer), _
+        Return CreateFont(CType(System.Math.Round(height), Integer), _
+               CType(System.Math.Round(width), Integer), _
+                CType(System.Math.Round(rotation), Integer), _
+                CType(System.Math.Round(rotation), Integer), _
                  weight, _
                 CUInt(font.Italic), _
                 CUInt(font.Underline), _

@@ -879,7 +879,7 @@ err_Renamed:
 
 				For I As Integer = 0 To Line.Points.Length - 2
 					If LineOnArea(tPoly, Line.Points(I), Line.Points(I + 1)) Then
-						Dim Pnts(2) As TORTERIOPoint
+						Dim Pnts(1) As TORTERIOPoint
 						Pnts(0) = Line.Points(I)
 						Pnts(1) = Line.Points(I + 1)
 						retList.Add((New ISHGPolyLine(System.Guid.NewGuid.ToString, Pnts, False)))

@@ -68,7 +68,7 @@ Partial Public Class ISHGDocument
                     pCMDActiveObject = pFoundGripPoint.BaseObject
                     Me.SelectedGripPoint = pFoundGripPoint
                     Me.SelectedGripPoint.MoveBasePoint = Point
-                    Me.ExcecuteCmd(ISHGDocument.DrawCommands.GripPointMove, pFoundGripPoint)
+                    Me.ExcecuteCmd(ISHGDocument.DrawCommands.GripPointMove, New Object() {pFoundGripPoint})
                 End If
             Else
                 ' A second click while a grip is held commits the move, ends it and clears the
@@ -433,7 +433,7 @@ Partial Public Class ISHGDocument
 
             ' In single selection mode the old selection is dropped first, but not when
             ' deselecting.
-            If Not deselect AndAlso SelectionMode = TORTERIOSelectionModeEnum.SingleSelection Then
+            If Not deselect AndAlso SelectionMode = SelectionModeEnum.SingeSelection Then
                 DeselectObjects()
             End If
 

@@ -339,9 +339,18 @@ Namespace TORTERIODocuments
       pGripPoints = New TORTERIOHashArrayList()
       ' Selection and grip points start empty after loading.
       pSelectedObjects = New TORTERIOHashArrayList()
+      ' So do the other lists that are not saved, and the draw order comparer.
+      pSnapPoints = New List(Of TORTERIOGraphObjects.ISHGSnapPoint)
+      pDrawableObjects = New TORTERIOHashArrayList()
+      pExternalDrawFunctions = New Dictionary(Of String, ExternalDrawObjects)
+      pDrawOrderSorter2 = New DrawOrderGBaseComparer()
     End Sub
 
     Sub New()
+      pGraphObjects = New TORTERIOHashArrayList()
+      pGeomGroupDefinitions = New TORTERIOHashArrayList()
+      NewLayerManager()
+      InitAfterDeserialize()
       SetCreateInfo()
       TORTERIOGraphObjects.ISHGBase.SetCount(pGraphObjects.Count + 1)
       ' DrawText is False when the property is not set.

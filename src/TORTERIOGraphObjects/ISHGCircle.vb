@@ -1,0 +1,75 @@
+Imports TORTERIO.TORTERIOGeometrics
+
+Namespace TORTERIOGraphObjects
+
+    ''' <summary>
+    ''' A circle around X, Y, optionally filled.
+    ''' </summary>
+    <Serializable()>
+    Public Class ISHGCircle
+        Inherits ISHGBase
+
+        Private pRadius As Double
+        Private pFilled As Boolean
+
+        Public Sub New(ByVal Name As String, ByVal Center As TORTERIOPoint, ByVal Radius As Double)
+            Me.New(Name, "CIRCLE", Center, Radius)
+        End Sub
+
+        Protected Sub New(ByVal Name As String, ByVal typeName As String, ByVal Center As TORTERIOPoint, ByVal Radius As Double)
+            MyBase.New(Name, typeName)
+            X = Center.X
+            Y = Center.Y
+            Z = Center.Z
+            pRadius = Radius
+        End Sub
+
+        Public Property Radius() As Double
+            Get
+                Return pRadius
+            End Get
+            Set(ByVal value As Double)
+                pRadius = value
+                SetAEInfo()
+            End Set
+        End Property
+
+        Public Property Filled() As Boolean
+            Get
+                Return pFilled
+            End Get
+            Set(ByVal value As Boolean)
+                pFilled = value
+            End Set
+        End Property
+
+        Public Overrides ReadOnly Property GraphObjectType() As GraphObjectType
+            Get
+                Return GraphObjectType.Circle
+            End Get
+        End Property
+
+        ''' <summary>The square around the circle, on screen.</summary>
+        Protected Function ScreenRect() As RectangleF
+            Return ToScreenRect(New TORTERIOPoint(X - pRadius, Y + pRadius), New TORTERIOPoint(X + pRadius, Y - pRadius))
+        End Function
+
+        Public Overrides Sub Draw(ByVal g As Graphics)
+            Dim tRect As RectangleF = ScreenRect()
+            If pFilled Then g.FillEllipse(Document.BrushManager.GetBrushForElement(Me), tRect)
+            g.DrawEllipse(Document.BrushManager.GetPenForElement(Me), tRect)
+        End Sub
+
+        Public Overrides Function GetBounds() As RectangleF
+            Return New RectangleF(CSng(X - pRadius), CSng(Y - pRadius), CSng(2 * pRadius), CSng(2 * pRadius))
+        End Function
+
+        ''' <summary>Hit inside the circle or within pKlickDist screen units of it.</summary>
+        Public Overrides Function PointInObject(ByVal Point As TORTERIOPoint) As Boolean
+            Dim tP As TORTERIOPoint = Document.TransformPointCAD(Point)
+            Return tP IsNot Nothing AndAlso Math.Math.GetDist2d(Me, tP) <= pRadius + KlickDistCAD()
+        End Function
+
+    End Class
+
+End Namespace

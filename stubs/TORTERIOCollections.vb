@@ -1,0 +1,104 @@
+' Stand-in for the maker's library TORTERIO.TORTERIOCollections: an ArrayList whose entries also
+' have a string key, and a string dictionary.
+Imports System.Collections
+Imports System.Collections.Specialized
+
+Namespace TORTERIO.TORTERIOCollections
+
+    ''' <summary>
+    ''' Keeps the order of an ArrayList and an index from key to entry beside it. For Each yields
+    ''' the entries, not the keys. A key may be used once; Add throws on a key already present.
+    ''' </summary>
+    <Serializable()>
+    Public Class TORTERIOHashArrayList
+        Inherits ArrayList
+
+        Private pIndex As New Hashtable()
+        Private pSorted As Boolean
+
+        Public Overloads Sub Add(ByVal value As Object, ByVal key As String)
+            ' The index throws first on a repeated key, so the list is left unchanged.
+            pIndex.Add(key, value)
+            MyBase.Add(value)
+        End Sub
+
+        Public Function ContainsKey(ByVal key As String) As Boolean
+            Return key IsNot Nothing AndAlso pIndex.ContainsKey(key)
+        End Function
+
+        ''' <summary>
+        ''' The entry stored under key, or Nothing for an unknown key.
+        ''' </summary>
+        Default Public Overloads Property Item(ByVal key As String) As Object
+            Get
+                If key Is Nothing Then Return Nothing
+                Return pIndex(key)
+            End Get
+            Set(ByVal value As Object)
+                Dim tIndex As Integer = MyBase.IndexOf(pIndex(key))
+                If tIndex >= 0 Then
+                    MyBase.Item(tIndex) = value
+                    pIndex(key) = value
+                Else
+                    Add(value, key)
+                End If
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Removes the entry stored under key. An unknown key changes nothing.
+        ''' </summary>
+        Public Overloads Sub Remove(ByVal key As String)
+            If key Is Nothing OrElse Not pIndex.ContainsKey(key) Then Exit Sub
+            Dim tValue As Object = pIndex(key)
+            pIndex.Remove(key)
+            MyBase.Remove(tValue)
+        End Sub
+
+        Public Overrides Sub Remove(ByVal obj As Object)
+            MyBase.Remove(obj)
+            RemoveKeysOf(obj)
+        End Sub
+
+        Public Overrides Sub RemoveAt(ByVal index As Integer)
+            Dim tValue As Object = MyBase.Item(index)
+            MyBase.RemoveAt(index)
+            RemoveKeysOf(tValue)
+        End Sub
+
+        Public Overrides Sub Clear()
+            MyBase.Clear()
+            pIndex.Clear()
+        End Sub
+
+        ''' <summary>
+        ''' Marks whether the entries are in sorted order; Sort leaves the keys as they are.
+        ''' </summary>
+        Public Property Sorted() As Boolean
+            Get
+                Return pSorted
+            End Get
+            Set(ByVal value As Boolean)
+                pSorted = value
+            End Set
+        End Property
+
+        Private Sub RemoveKeysOf(ByVal value As Object)
+            If MyBase.Contains(value) Then Exit Sub
+            Dim tKeys As New ArrayList()
+            For Each tEntry As DictionaryEntry In pIndex
+                If Object.Equals(tEntry.Value, value) Then tKeys.Add(tEntry.Key)
+            Next
+            For Each tKey As Object In tKeys
+                pIndex.Remove(tKey)
+            Next
+        End Sub
+
+    End Class
+
+    <Serializable()>
+    Public Class TORTERIOStringDictonary
+        Inherits StringDictionary
+    End Class
+
+End Namespace
