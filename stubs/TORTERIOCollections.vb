@@ -2,6 +2,7 @@
 ' have a string key, and a string dictionary.
 Imports System.Collections
 Imports System.Collections.Specialized
+Imports System.Runtime.Serialization
 
 Namespace TORTERIO.TORTERIOCollections
 
@@ -13,17 +14,45 @@ Namespace TORTERIO.TORTERIOCollections
     Public Class TORTERIOHashArrayList
         Inherits ArrayList
 
-        Private pIndex As New Hashtable()
+        ''' <summary>
+        ''' Saved as two arrays and built again on first use, so a loaded list can be searched
+        ''' before the formatter's deserialization callbacks have run.
+        ''' </summary>
+        <NonSerialized()> Private pIndex As Hashtable
+        Private pSavedKeys() As Object
+        Private pSavedValues() As Object
         Private pSorted As Boolean
+
+        Private ReadOnly Property Index() As Hashtable
+            Get
+                If pIndex Is Nothing Then
+                    pIndex = New Hashtable()
+                    If pSavedKeys IsNot Nothing Then
+                        For i As Integer = 0 To pSavedKeys.Length - 1
+                            pIndex.Add(pSavedKeys(i), pSavedValues(i))
+                        Next
+                    End If
+                End If
+                Return pIndex
+            End Get
+        End Property
+
+        <OnSerializing()>
+        Private Sub SaveIndex(ByVal context As StreamingContext)
+            pSavedKeys = New Object(Index.Count - 1) {}
+            pSavedValues = New Object(Index.Count - 1) {}
+            Index.Keys.CopyTo(pSavedKeys, 0)
+            Index.Values.CopyTo(pSavedValues, 0)
+        End Sub
 
         Public Overloads Sub Add(ByVal value As Object, ByVal key As String)
             ' The index throws first on a repeated key, so the list is left unchanged.
-            pIndex.Add(key, value)
+            Index.Add(key, value)
             MyBase.Add(value)
         End Sub
 
         Public Function ContainsKey(ByVal key As String) As Boolean
-            Return key IsNot Nothing AndAlso pIndex.ContainsKey(key)
+            Return key IsNot Nothing AndAlso Index.ContainsKey(key)
         End Function
 
         ''' <summary>
@@ -32,13 +61,13 @@ Namespace TORTERIO.TORTERIOCollections
         Default Public Overloads Property Item(ByVal key As String) As Object
             Get
                 If key Is Nothing Then Return Nothing
-                Return pIndex(key)
+                Return Index(key)
             End Get
             Set(ByVal value As Object)
-                Dim tIndex As Integer = MyBase.IndexOf(pIndex(key))
+                Dim tIndex As Integer = MyBase.IndexOf(Index(key))
                 If tIndex >= 0 Then
                     MyBase.Item(tIndex) = value
-                    pIndex(key) = value
+                    Index(key) = value
                 Else
                     Add(value, key)
                 End If
@@ -49,9 +78,9 @@ Namespace TORTERIO.TORTERIOCollections
         ''' Removes the entry stored under key. An unknown key changes nothing.
         ''' </summary>
         Public Overloads Sub Remove(ByVal key As String)
-            If key Is Nothing OrElse Not pIndex.ContainsKey(key) Then Exit Sub
-            Dim tValue As Object = pIndex(key)
-            pIndex.Remove(key)
+            If key Is Nothing OrElse Not Index.ContainsKey(key) Then Exit Sub
+            Dim tValue As Object = Index(key)
+            Index.Remove(key)
             MyBase.Remove(tValue)
         End Sub
 
@@ -68,7 +97,7 @@ Namespace TORTERIO.TORTERIOCollections
 
         Public Overrides Sub Clear()
             MyBase.Clear()
-            pIndex.Clear()
+            Index.Clear()
         End Sub
 
         ''' <summary>
@@ -86,11 +115,11 @@ Namespace TORTERIO.TORTERIOCollections
         Private Sub RemoveKeysOf(ByVal value As Object)
             If MyBase.Contains(value) Then Exit Sub
             Dim tKeys As New ArrayList()
-            For Each tEntry As DictionaryEntry In pIndex
+            For Each tEntry As DictionaryEntry In Index
                 If Object.Equals(tEntry.Value, value) Then tKeys.Add(tEntry.Key)
             Next
             For Each tKey As Object In tKeys
-                pIndex.Remove(tKey)
+                Index.Remove(tKey)
             Next
         End Sub
 

@@ -148,7 +148,7 @@ Partial Public Class ISHGDocument
     ''' automatically when the field is assigned.
     ''' </summary>
     <NonSerialized()> Private WithEvents pToolTipTimer As System.Windows.Forms.Timer
-    <NonSerialized()> Private m_QuickInfoDelay As Integer
+    <NonSerialized()> Private m_QuickInfoDelay As Integer = 500
     <NonSerialized()> Private pDropToolTipTimerEvent As Boolean
     <NonSerialized()> Private pDropNotifySubcribers As Boolean
 

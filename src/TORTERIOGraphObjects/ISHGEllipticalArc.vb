@@ -171,6 +171,8 @@ Namespace TORTERIOGraphObjects
         ''' </summary>
         Public Sub New(ByVal Name As String, ByVal Center As TORTERIOPoint, ByVal TopLeft As TORTERIOPoint, ByVal BottomRight As TORTERIOPoint, ByVal StartAngle As Double, ByVal SweepAngle As Double)
             MyBase.New(Name, "Ellipse")
+            MyBase.X = Center.X
+            MyBase.Y = Center.Y
             pCenter = Center
             pTopLeft = TopLeft
             pBottomRight = BottomRight

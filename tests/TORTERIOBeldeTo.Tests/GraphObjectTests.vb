@@ -1,0 +1,247 @@
+Imports System.IO
+Imports System.Runtime.Serialization.Formatters.Binary
+Imports TORTERIO.BeldeTo.TORTERIOIfc
+Imports TORTERIO.TORTERIOCollections
+
+''' <summary>The host's data behind a block instance, as RefreshAttributeValues reads it.</summary>
+Public Class ThemeData
+    Public Property ThemeFieldValColl As TORTERIOStringDictonary
+End Class
+
+Public Class GraphObjectTests
+
+    ''' <summary>A 10 x 5 rectangle with a label, and an instance at (50, 50) with attribute TAG.</summary>
+    Private Shared Function AddBlockInstance(ByVal doc As ISHGDocument) As ISHGGroupInstance
+        Dim tDef As ISHGGroupDefinition = doc.AddGroupDefiniton("Block")
+        tDef.GeometryDefinitions.Add(New ISHGPolyLine("R", New TORTERIOPoint() {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 0), New TORTERIOPoint(10, 5), New TORTERIOPoint(0, 5)}, True))
+        Dim tLabel As New ISHGSingleText("T", New TORTERIOPoint(1, 1), "Label")
+        tLabel.CadHeight = 2
+        tDef.TextElementDefinitions.Add(tLabel)
+        Dim tInstance As ISHGGroupInstance = doc.AddGroupInstance("I", "Block", New TORTERIOPoint(50, 50))
+        Dim tAttribute As New ISHGAttribute("A", New TORTERIOPoint(8, 2), "old")
+        tAttribute.AcadTag = "TAG"
+        tAttribute.CadHeight = 2
+        tInstance.Attributes.Add(tAttribute)
+        Return tInstance
+    End Function
+
+    <Fact>
+    Public Sub BlockInstancesAreDrawnThroughTheirMatrix()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tFirst As ISHGGroupInstance = AddBlockInstance(tDoc)
+        Dim tSecond As ISHGGroupInstance = tDoc.AddGroupInstance("J", "Block", New TORTERIOPoint(120, 80))
+        tSecond.Rotation = 90
+        tDoc.DrawText = True
+        Dim tBitmap As Bitmap = Render(tDoc)
+        Assert.True(InkAt(tBitmap, tDoc, 55, 50))
+        Assert.True(InkAt(tBitmap, tDoc, 120, 85))
+        Assert.False(InkAt(tBitmap, tDoc, 125, 80))
+        Dim tExtends() As TORTERIOPoint = tSecond.Extends()
+        Assert.Equal(115, tExtends(2).X, 6)
+        Assert.Equal(90, tExtends(2).Y, 6)
+        Assert.False(tFirst.ExtendError())
+    End Sub
+
+    <Fact>
+    Public Sub BlockInstanceIsHitSelectedWithGripsAndMovedByThem()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tInstance As ISHGGroupInstance = AddBlockInstance(tDoc)
+        ClickAt(tDoc, 55, 52)
+        Assert.True(tInstance.Selected)
+        Assert.Equal(2, tDoc.GripPoints.Count)
+        ' The base grip moves the instance, and the attribute grip with it.
+        ClickAt(tDoc, 50, 50)
+        tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(60, 55)), LeftButton(), Nothing)
+        tDoc.MouseClick(New TORTERIOPoint(60, 55), LeftButton(), False)
+        AssertNear(60, tInstance.X)
+        AssertNear(68, CType(tDoc.GripPoints(1), ISHGGripPoint).X)
+        ' The attribute grip moves only the attribute, which keeps an offset.
+        ClickAt(tDoc, 68, 57)
+        tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(75, 60)), LeftButton(), Nothing)
+        tDoc.MouseClick(New TORTERIOPoint(75, 60), LeftButton(), False)
+        AssertNear(60, tInstance.X)
+        AssertNear(15, CType(tInstance.Attributes(0), ISHGAttribute).X)
+    End Sub
+
+    <Fact>
+    Public Sub BlockWithoutGeometryIsFlaggedAndLeftOut()
+        Dim tDoc As ISHGDocument = NewDocument()
+        tDoc.AddGroupDefiniton("Empty")
+        Dim tInstance As ISHGGroupInstance = tDoc.AddGroupInstance("I", "Empty", New TORTERIOPoint(50, 50))
+        Assert.True(tInstance.ExtendError())
+        tInstance.SelectMe()
+        Assert.False(tInstance.Selected)
+        Assert.False(tInstance.PointInObject(TORTERIOPoint.FromPointF(tDoc.TransformPoint(New TORTERIOPoint(50, 50)))))
+    End Sub
+
+    <Fact>
+    Public Sub AttributesTakeTheirValuesFromTheAttachedData()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tInstance As ISHGGroupInstance = AddBlockInstance(tDoc)
+        Dim tValues As New TORTERIOStringDictonary()
+        tValues("TAG") = "new"
+        tInstance.AttachedObjects = New ThemeData() With {.ThemeFieldValColl = tValues}
+        tInstance.RefreshAttributeValues()
+        Assert.Equal("new", CType(tInstance.Attributes(0), ISHGAttribute).Text)
+    End Sub
+
+    <Fact>
+    Public Sub BlockCopyGetsItsOwnAttributesAndSnapPoints()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tInstance As ISHGGroupInstance = AddBlockInstance(tDoc)
+        Dim tCopy As ISHGGroupInstance = CType(tInstance.Copy(), ISHGGroupInstance)
+        Assert.NotEqual(tInstance.Name, tCopy.Name)
+        Assert.NotSame(tInstance.Attributes(0), tCopy.Attributes(0))
+        Assert.Same(tCopy, CType(tCopy.Attributes(0), ISHGAttribute).Parent)
+        Assert.Equal(2, tDoc.GraphObjects.Count)
+
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.PolyLine)
+        tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(0, 0)), LeftButton(), Nothing)
+        ' Each instance offers its insertion point and its four corners.
+        Assert.Equal(10, tDoc.SnapPoints.Count)
+        Assert.Equal(2, tDoc.SnapPoints.Where(Function(p) p.Mode = ISHGDocument.SnapModeEnum.GMN_INS).Count())
+    End Sub
+
+    <Fact>
+    Public Sub RotateDialogPreviewsAndCancelPutsBack()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tInstance As ISHGGroupInstance = AddBlockInstance(tDoc)
+        ClickAt(tDoc, 55, 52)
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Rotate, New Object() {tDoc.GripPoints(0)})
+        Dim tForm As Form = Application.OpenForms.OfType(Of FRotateGraphObject)().Single()
+        Assert.True(tDoc.GraphObjects.ContainsKey("AnglePoly"))
+        CType(tForm.Controls.OfType(Of NumericUpDown)().Single(), NumericUpDown).Value = 45
+        Assert.Equal(45, tInstance.Rotation)
+        tForm.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Abbrechen").PerformClick()
+        Assert.Equal(0, tInstance.Rotation)
+        Assert.False(tDoc.GraphObjects.ContainsKey("AnglePoly"))
+        Assert.False(tDoc.CMDActive)
+        Assert.Empty(Application.OpenForms.OfType(Of FRotateGraphObject)())
+    End Sub
+
+    <Fact>
+    Public Sub RotateFollowsTheMouseInAngleStepsAndAClickCommits()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tInstance As ISHGGroupInstance = AddBlockInstance(tDoc)
+        ClickAt(tDoc, 55, 52)
+        tDoc.SnapMode = ISHGDocument.SnapModeEnum.AngleSnap15
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Rotate, New Object() {tDoc.GripPoints(0)})
+        ' 37 degrees from the grip snaps to 30.
+        Dim tAngle As Double = 37 * System.Math.PI / 180
+        Dim tAt As New TORTERIOPoint(50 + 20 * System.Math.Cos(tAngle), 50 + 20 * System.Math.Sin(tAngle))
+        tDoc.MouseMove(tDoc.TransformPoint(tAt), LeftButton(), Nothing)
+        tDoc.MouseClick(tAt, LeftButton(), False)
+        Assert.Equal(30, tInstance.Rotation)
+        Assert.False(tDoc.GraphObjects.ContainsKey("AnglePoly"))
+        Assert.False(tDoc.CMDActive)
+    End Sub
+
+    <Fact>
+    Public Sub EllipticalArcIsDrawnHitSelectedMovedAndCopied()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tArc As ISHGEllipticalArc = tDoc.AddEllipticalArc("E", New TORTERIOPoint(100, 75), New TORTERIOPoint(90, 80), New TORTERIOPoint(110, 70), 0, 180)
+        Dim tBitmap As Bitmap = Render(tDoc)
+        Assert.True(InkAt(tBitmap, tDoc, 100, 80))
+        Assert.False(InkAt(tBitmap, tDoc, 100, 70))
+        Assert.True(tArc.PointInObject(TORTERIOPoint.FromPointF(tDoc.TransformPoint(New TORTERIOPoint(100, 76)))))
+        tArc.SelectMe()
+        Assert.Equal(5, tDoc.GripPoints.Count)
+        tArc.DeselectMe()
+        Assert.Empty(tDoc.GripPoints)
+        tArc.MoveDelta(New TORTERIOPoint(5, 0))
+        tArc.MoveEnd()
+        Dim tCopy As ISHGEllipticalArc = CType(tArc.Copy(), ISHGEllipticalArc)
+        Assert.Equal("E_1", tCopy.Name)
+        Assert.Equal(180, tCopy.SweepAngle)
+    End Sub
+
+    Private Class CountingHandler
+        Inherits ISHGScriptIconHandlerBase
+        Public Draws As Integer
+        Public Overrides Sub Draw(ByVal g As Graphics, ByVal icon As ISHGScriptIcon)
+            Draws += 1
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ScriptIconWithoutHandlerIsAMarkerThatSelectsMovesAndRotates()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tIcon As ISHGScriptIcon = tDoc.AddScriptIcon("", New TORTERIOPoint(100, 75), "window")
+        Assert.True(InkAt(Render(tDoc), tDoc, 101, 76))
+        ClickAt(tDoc, 100, 75)
+        Assert.True(tIcon.Selected)
+        Assert.Equal(1, tDoc.GripPoints.Count)
+        ClickAt(tDoc, 100, 75)
+        tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(120, 75)), LeftButton(), Nothing)
+        tDoc.MouseClick(New TORTERIOPoint(120, 75), LeftButton(), False)
+        AssertNear(120, tIcon.X)
+
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Rotate, New Object() {tDoc.GripPoints(0)})
+        Dim tForm As Form = Application.OpenForms.OfType(Of FRotateGraphObject)().Single()
+        CType(tForm.Controls.OfType(Of NumericUpDown)().Single(), NumericUpDown).Value = 90
+        Assert.True(tIcon.InRotate)
+        tForm.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+        Assert.Equal(90, tIcon.Rotation)
+        Assert.False(tIcon.InRotate)
+
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.PolyLine)
+        tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(0, 0)), LeftButton(), Nothing)
+        Assert.Single(tDoc.SnapPoints)
+    End Sub
+
+    <Fact>
+    Public Sub ScriptIconDrawsThroughItsRegisteredHandler()
+        Dim tHandler As New CountingHandler()
+        ISHGScriptIconManager.RegisterHandler("door", tHandler)
+        Try
+            Dim tDoc As ISHGDocument = NewDocument()
+            tDoc.AddScriptIcon("", New TORTERIOPoint(100, 75), "door")
+            tDoc.AddScriptIcon("", New TORTERIOPoint(50, 75), "window")
+            Render(tDoc)
+            Assert.Equal(1, tHandler.Draws)
+        Finally
+            ISHGScriptIconManager.RegisterHandler("door", Nothing)
+        End Try
+        Assert.IsNotType(Of CountingHandler)(ISHGScriptIconManager.GetHandler("door"))
+    End Sub
+
+    Private Class Viewer
+        Implements IIfcViewer
+        Public Function IsHidden(ByVal element As TORTERIOIfcElement) As Boolean Implements IIfcViewer.IsHidden
+            Return element.HID = "hidden"
+        End Function
+        Public Function GetCadPosition(ByVal element As TORTERIOIfcElement) As TORTERIOPoint Implements IIfcViewer.GetCadPosition
+            Return New TORTERIOPoint(element.EntityLabel, 0)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub IfcElementReadsItsIdsAndAsksItsViewer()
+        Dim tElement As New TORTERIOIfcElement(New Viewer(), Nothing) With {.EntityLabel = 7, .IfcClass = "IfcWall", .FriendlyName = "Wand"}
+        Assert.Equal("", tElement.HID)
+        tElement.SetHid("hidden")
+        Assert.Equal("hidden", tElement.HID)
+        Assert.Equal("HID", tElement.IfcProperties("ID-Daten_HID").Name)
+        tElement.SetHid("shown")
+        Assert.Equal("shown", tElement.HID)
+        Assert.False(tElement.IsHidden)
+        tElement.IfcProperties.Add("ID-Daten_RKVID", New PropertyValue("ID-Daten_RKVID", "R1", "RKVID", "ID-Daten", "", "String"))
+        Assert.Equal("R1", tElement.RKVId)
+        Assert.Equal(7, tElement.CadPosition.X)
+        Assert.Equal("IfcWall, Wand", tElement.ToString())
+        Assert.Null(New TORTERIOIfcElement(Nothing, Nothing).CadPosition)
+    End Sub
+
+    <Fact>
+    Public Sub RefImageSerializesKeyAndImageText()
+        Using tStream As New MemoryStream()
+            Dim tFormatter As New BinaryFormatter()
+            tFormatter.Serialize(tStream, New RefImage() With {.Key = "k", .Image64 = "aW1n"})
+            tStream.Position = 0
+            Dim tLoaded As RefImage = CType(tFormatter.Deserialize(tStream), RefImage)
+            Assert.Equal("k", tLoaded.Key)
+            Assert.Equal("aW1n", tLoaded.Image64)
+        End Using
+    End Sub
+
+End Class
