@@ -14,8 +14,8 @@ Public Class DocumentTests
         Assert.Equal(Environment.UserName, tDoc.CreateUser)
         Assert.Equal(Environment.MachineName, tDoc.CreateComputer)
         Assert.Equal(tDoc.CreateDateTime, tDoc.AEDateTime)
-        ' DrawText comes from the settings; the test host has none, so it is off.
-        Assert.False(tDoc.DrawText)
+        ' DrawText comes from the settings (App.config of the tests).
+        Assert.True(tDoc.DrawText)
     End Sub
 
     <Fact>

@@ -13,7 +13,9 @@ Public Class DrawingTests
         tDoc.AddEllipse("", New TORTERIOPoint(130, 20), New TORTERIOPoint(120, 25), New TORTERIOPoint(140, 15))
         tDoc.AddArc("", New TORTERIOPoint(170, 20), 0, 90, 5)
         tDoc.AddText("", New TORTERIOPoint(10, 60), "Text").CadHeight = 3
-        tDoc.AddIcon("", New TORTERIOPoint(60, 60), New Bitmap(8, 8))
+        Dim tRed As New Bitmap(8, 8)
+        Graphics.FromImage(tRed).Clear(Color.Red)
+        tDoc.AddIcon("", New TORTERIOPoint(60, 60), tRed)
         Dim tHatch As ISHGHatch = tDoc.AddHatch("", "Cross")
         tHatch.Points = New TORTERIOPoint() {New TORTERIOPoint(100, 50), New TORTERIOPoint(120, 50), New TORTERIOPoint(120, 70), New TORTERIOPoint(100, 70)}
 
@@ -27,8 +29,8 @@ Public Class DrawingTests
         Assert.True(InkAt(tBitmap, tDoc, 11, 61), "text")
         Assert.True(InkAt(tBitmap, tDoc, 100, 60), "hatch")
         Assert.False(InkAt(tBitmap, tDoc, 80, 100), "empty paper")
-        ' The icon's bitmap is transparent black: its pixels darken nothing but are drawn there.
-        Assert.False(InkAt(tBitmap, tDoc, 60, 60))
+        Dim tIconAt As PointF = tDoc.TransformPoint(New TORTERIOPoint(60, 60))
+        Assert.Equal(Color.Red.ToArgb(), tBitmap.GetPixel(CInt(tIconAt.X), CInt(tIconAt.Y)).ToArgb())
     End Sub
 
     <Fact>

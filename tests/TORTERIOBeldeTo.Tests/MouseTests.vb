@@ -174,6 +174,22 @@ Public Class MouseTests
     End Sub
 
     <Fact>
+    Public Sub MeasuredAreaShowsItsAreaAndSideLengths()
+        Dim tDoc As ISHGDocument = NewDocument()
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Mea_Area)
+        ClickAt(tDoc, 10, 10)
+        ClickAt(tDoc, 50, 10)
+        ClickAt(tDoc, 50, 40)
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Commit)
+        Render(tDoc)
+        Dim tTexts As List(Of String) = CType(tDoc.GraphObjects(0), ISHGBase).MeasureObjects.Cast(Of ISHGText)().Select(Function(t) t.Text).ToList()
+        ' The triangle's area is 40 * 30 / 2; its sides are 40, 30 and 50, and 120 long in all.
+        Assert.Contains(Format(600.0, "0.00"), tTexts)
+        Assert.Contains(Format(50.0, "0.00"), tTexts)
+        Assert.Contains(Format(120.0, "0.00"), tTexts)
+    End Sub
+
+    <Fact>
     Public Sub CircleCommandTakesItsRadiusFromTheSecondClick()
         Dim tDoc As ISHGDocument = NewDocument()
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.FilledCircle)
