@@ -71,6 +71,13 @@ Namespace TORTERIOGraphObjects
             End If
             SetAEInfo()
         End Sub
+
+        ''' <summary>Puts the object at p: X, Y and Z.</summary>
+        Protected Sub SetPoint(ByVal p As TORTERIOPoint)
+            X = p.X
+            Y = p.Y
+            Z = p.Z
+        End Sub
 #End Region
 
 #Region "Properties"
@@ -297,6 +304,7 @@ Namespace TORTERIOGraphObjects
 #End Region
 
 #Region "Drawing and hit test"
+
         Public MustOverride Sub Draw(ByVal g As Graphics)
 
         ''' <summary>The bounding box in CAD units.</summary>
@@ -335,6 +343,13 @@ Namespace TORTERIOGraphObjects
             Dim tA As PointF = ToScreen(p1)
             Dim tB As PointF = ToScreen(p2)
             Return RectangleF.FromLTRB(System.Math.Min(tA.X, tB.X), System.Math.Min(tA.Y, tB.Y), System.Math.Max(tA.X, tB.X), System.Math.Max(tA.Y, tB.Y))
+        End Function
+
+        ''' <summary>The CAD rectangle under a screen rectangle.</summary>
+        Protected Function ToCADBounds(ByVal screen As RectangleF) As RectangleF
+            Dim tP1 As TORTERIOPoint = pDocument.TransformPointCAD(New PointF(screen.Left, screen.Bottom))
+            Dim tP2 As TORTERIOPoint = pDocument.TransformPointCAD(New PointF(screen.Right, screen.Top))
+            Return RectangleF.FromLTRB(CSng(tP1.X), CSng(tP1.Y), CSng(tP2.X), CSng(tP2.Y))
         End Function
 
         ''' <summary>

@@ -18,9 +18,7 @@ Namespace TORTERIOGraphObjects
 
         Protected Sub New(ByVal Name As String, ByVal typeName As String, ByVal Center As TORTERIOPoint, ByVal Radius As Double)
             MyBase.New(Name, typeName)
-            X = Center.X
-            Y = Center.Y
-            Z = Center.Z
+            SetPoint(Center)
             pRadius = Radius
         End Sub
 

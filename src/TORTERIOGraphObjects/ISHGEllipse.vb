@@ -15,9 +15,7 @@ Namespace TORTERIOGraphObjects
 
         Public Sub New(ByVal Name As String, ByVal Center As TORTERIOPoint, ByVal TopLeft As TORTERIOPoint, ByVal BottomRight As TORTERIOPoint)
             MyBase.New(Name, "ELLIPSE")
-            X = Center.X
-            Y = Center.Y
-            Z = Center.Z
+            SetPoint(Center)
             pRadiusX = System.Math.Abs(BottomRight.X - TopLeft.X) / 2
             pRadiusY = System.Math.Abs(TopLeft.Y - BottomRight.Y) / 2
         End Sub

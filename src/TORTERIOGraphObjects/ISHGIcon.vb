@@ -36,12 +36,6 @@ Namespace TORTERIOGraphObjects
             pImage = Image
         End Sub
 
-        Private Sub SetPoint(ByVal Point As TORTERIOPoint)
-            X = Point.X
-            Y = Point.Y
-            Z = Point.Z
-        End Sub
-
         ''' <summary>Path of an image file, used when there is no Icon or Image.</summary>
         Public Property ImageName() As String
             Get
@@ -94,10 +88,7 @@ Namespace TORTERIOGraphObjects
         End Sub
 
         Public Overrides Function GetBounds() As RectangleF
-            Dim tScreen As RectangleF = ScreenBounds()
-            Dim tP1 As TORTERIOPoint = Document.TransformPointCAD(New PointF(tScreen.Left, tScreen.Bottom))
-            Dim tP2 As TORTERIOPoint = Document.TransformPointCAD(New PointF(tScreen.Right, tScreen.Top))
-            Return RectangleF.FromLTRB(CSng(tP1.X), CSng(tP1.Y), CSng(tP2.X), CSng(tP2.Y))
+            Return ToCADBounds(ScreenBounds())
         End Function
 
         ''' <summary>Hit on the picture's place on screen.</summary>

@@ -211,7 +211,6 @@ Namespace TORTERIOGraphObjects
             End If
             If MeasureObjects IsNot Nothing Then
                 For Each tText As ISHGBase In MeasureObjects
-                    tText.Document = Document
                     tText.Draw(g)
                 Next
             End If

@@ -29,9 +29,7 @@ Namespace TORTERIOGraphObjects
 
         Protected Sub New(ByVal Name As String, ByVal typeName As String, ByVal Point As TORTERIOPoint, ByVal Text As String)
             MyBase.New(Name, typeName)
-            X = Point.X
-            Y = Point.Y
-            Z = Point.Z
+            SetPoint(Point)
             pText = Text
         End Sub
 

@@ -56,9 +56,7 @@ Namespace TORTERIOGraphObjects
         End Sub
 
         Public Overrides Function GetBounds() As RectangleF
-            Dim tP1 As TORTERIOPoint = Document.TransformPointCAD(New PointF(pScreenView.Left, pScreenView.Bottom))
-            Dim tP2 As TORTERIOPoint = Document.TransformPointCAD(New PointF(pScreenView.Right, pScreenView.Top))
-            Return RectangleF.FromLTRB(CSng(tP1.X), CSng(tP1.Y), CSng(tP2.X), CSng(tP2.Y))
+            Return ToCADBounds(pScreenView)
         End Function
 
         ''' <summary>Point is a screen point.</summary>
