@@ -1,4 +1,3 @@
-Imports System.Drawing.Drawing2D
 Imports TORTERIO.BeldeTo.TORTERIODocuments
 Imports TORTERIO.TORTERIOCollections
 Imports TORTERIO.TORTERIOGeometrics
