@@ -30,6 +30,7 @@ Public Class DrawingForm
         pDocument.SetBoundControl(pPanel)
         pDocument.AddRequestRedrawHandler(Sub(sender, e) pPanel.Invalidate())
         pDocument.SetSelectionChangedEventhandler(Sub(sender, e) pPanel.Invalidate())
+        pDocument.SetCommandCommitAbortEventHandler(Sub(sender, e) pPanel.Invalidate())
         AddHandler pPanel.Resize, AddressOf SetViewPort
         AddHandler pPanel.Paint, Sub(sender, e) pDocument.Draw(e.Graphics)
         AddHandler pPanel.MouseMove, Sub(sender, e) pDocument.MouseMove(e.Location, e, Nothing)

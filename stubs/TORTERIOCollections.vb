@@ -58,20 +58,11 @@ Namespace TORTERIO.TORTERIOCollections
         ''' <summary>
         ''' The entry stored under key, or Nothing for an unknown key.
         ''' </summary>
-        Default Public Overloads Property Item(ByVal key As String) As Object
+        Default Public Overloads ReadOnly Property Item(ByVal key As String) As Object
             Get
                 If key Is Nothing Then Return Nothing
                 Return Index(key)
             End Get
-            Set(ByVal value As Object)
-                Dim tIndex As Integer = MyBase.IndexOf(Index(key))
-                If tIndex >= 0 Then
-                    MyBase.Item(tIndex) = value
-                    Index(key) = value
-                Else
-                    Add(value, key)
-                End If
-            End Set
         End Property
 
         ''' <summary>
@@ -87,12 +78,6 @@ Namespace TORTERIO.TORTERIOCollections
         Public Overrides Sub Remove(ByVal obj As Object)
             MyBase.Remove(obj)
             RemoveKeysOf(obj)
-        End Sub
-
-        Public Overrides Sub RemoveAt(ByVal index As Integer)
-            Dim tValue As Object = MyBase.Item(index)
-            MyBase.RemoveAt(index)
-            RemoveKeysOf(tValue)
         End Sub
 
         Public Overrides Sub Clear()

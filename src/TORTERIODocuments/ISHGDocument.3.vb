@@ -67,7 +67,7 @@ Partial Public Class ISHGDocument
                     Me.ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
                     pCMDActiveObject = pFoundGripPoint.BaseObject
                     Me.SelectedGripPoint = pFoundGripPoint
-                    Me.SelectedGripPoint.MoveBasePoint = Point
+                    Me.SelectedGripPoint.MoveBasePoint = New TORTERIOPoint(pFoundGripPoint.X, pFoundGripPoint.Y, pFoundGripPoint.Z)
                     Me.ExcecuteCmd(ISHGDocument.DrawCommands.GripPointMove, New Object() {pFoundGripPoint})
                 End If
             Else

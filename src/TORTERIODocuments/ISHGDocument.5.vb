@@ -157,7 +157,8 @@ Namespace TORTERIODocuments
 
           ' A partly drawn object is cleaned up and removed on abort. Grip point moves, copies,
           ' moves and rotations keep their object.
-          If pCMDActiveText IsNot Nothing AndAlso pCMDActiveText <> DrawCommands.Copy AndAlso pCMDActiveText <> DrawCommands.Move AndAlso _
+          If pCMDActiveText IsNot Nothing AndAlso pCMDActiveText <> DrawCommands.Copy AndAlso _
+            pCMDActiveText <> DrawCommands.Move AndAlso _
             pCMDActiveObject IsNot Nothing AndAlso pCMDLast <> DrawCommands.Rotate Then
             If TypeOf pCMDActiveObject Is TORTERIOGraphObjects.ISHGBase Then
               If pCMDActiveText <> DrawCommands.GripPointMove Then

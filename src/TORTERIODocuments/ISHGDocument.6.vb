@@ -164,7 +164,8 @@ Namespace TORTERIODocuments
 
         ''' <summary>
         ''' Ends the Rotate command when its dialog closes. The angle polyline leaves the object's
-        ''' MeasureObjects and the document; OK commits the command, any other close aborts it.
+        ''' MeasureObjects and the document; OK commits the command, any other close aborts it. Either
+        ''' way the command lets go of its object.
         ''' </summary>
         Private Sub RotationFormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs)
             Dim tBase As ISHGBase = TryCast(pCMDActiveObject, ISHGBase)
@@ -177,6 +178,7 @@ Namespace TORTERIODocuments
             Else
                 ExcecuteCmd(DrawCommands.Abort)
             End If
+            pCMDActiveObject = Nothing
             pRotateForm = Nothing
             NotifySubscribers(Nothing, New RequestRedrawEventArgs("RotationFormClosed"))
         End Sub

@@ -19,39 +19,16 @@ Namespace TORTERIOGraphObjects
             pSweepAngle = SweepAngle
         End Sub
 
-        Public Property StartAngle() As Double
-            Get
-                Return pStartAngle
-            End Get
-            Set(ByVal value As Double)
-                pStartAngle = value
-                SetAEInfo()
-            End Set
-        End Property
-
-        Public Property SweepAngle() As Double
-            Get
-                Return pSweepAngle
-            End Get
-            Set(ByVal value As Double)
-                pSweepAngle = value
-                SetAEInfo()
-            End Set
-        End Property
-
         Public Overrides ReadOnly Property GraphObjectType() As GraphObjectType
             Get
                 Return GraphObjectType.Arc
             End Get
         End Property
 
-        ''' <summary>
-        ''' Screen Y points down, so the angles change sign. Inside a block the block's rotation is
-        ''' added to the start.
-        ''' </summary>
         Public Overrides Sub Draw(ByVal g As Graphics)
-            Dim tStart As Double = pStartAngle + If(Matrix Is Nothing, 0, Matrix.RotateAngle)
-            g.DrawArc(Document.BrushManager.GetPenForElement(Me), ScreenRect(), -CSng(tStart), -CSng(pSweepAngle))
+            Using tPath As Drawing2D.GraphicsPath = ToScreenEllipse(Me, Radius, Radius, pStartAngle, pSweepAngle)
+                g.DrawPath(Document.BrushManager.GetPenForElement(Me), tPath)
+            End Using
         End Sub
 
         ''' <summary>Hit within pKlickDist screen units of the arc.</summary>

@@ -277,30 +277,6 @@ Namespace TORTERIOGraphObjects
         End Property
 
         Public MustOverride ReadOnly Property GraphObjectType() As GraphObjectType
-
-        Public ReadOnly Property AEDateTime() As String
-            Get
-                Return _AEDateTime
-            End Get
-        End Property
-
-        Public ReadOnly Property AEUser() As String
-            Get
-                Return _AEUser
-            End Get
-        End Property
-
-        Public ReadOnly Property AEComputer() As String
-            Get
-                Return _AEComputer
-            End Get
-        End Property
-
-        Public ReadOnly Property AEComment() As String
-            Get
-                Return _AEComment
-            End Get
-        End Property
 #End Region
 
 #Region "Drawing and hit test"
@@ -338,11 +314,20 @@ Namespace TORTERIOGraphObjects
             Return points.Select(Function(p) ToScreen(p)).ToArray()
         End Function
 
-        ''' <summary>The screen rectangle with the CAD points p1 and p2 as opposite corners.</summary>
-        Protected Function ToScreenRect(ByVal p1 As TORTERIOPoint, ByVal p2 As TORTERIOPoint) As RectangleF
-            Dim tA As PointF = ToScreen(p1)
-            Dim tB As PointF = ToScreen(p2)
-            Return RectangleF.FromLTRB(System.Math.Min(tA.X, tB.X), System.Math.Min(tA.Y, tB.Y), System.Math.Max(tA.X, tB.X), System.Math.Max(tA.Y, tB.Y))
+        ''' <summary>
+        ''' The screen path of the ellipse with the radii rx and ry around the CAD point center, or
+        ''' of its arc from startAngle through sweepAngle (degrees, counter-clockwise from the X
+        ''' axis). It is mapped as ToScreen maps points, so a turned or scaled block turns and
+        ''' scales it too.
+        ''' </summary>
+        Protected Function ToScreenEllipse(ByVal center As TORTERIOPoint, ByVal rx As Double, ByVal ry As Double, Optional ByVal startAngle As Double = 0, Optional ByVal sweepAngle As Double = 360) As Drawing2D.GraphicsPath
+            Dim tC As PointF = ToScreen(center)
+            Dim tX As PointF = ToScreen(New TORTERIOPoint(center.X + 1, center.Y))
+            Dim tY As PointF = ToScreen(New TORTERIOPoint(center.X, center.Y + 1))
+            Dim tPath As New Drawing2D.GraphicsPath
+            tPath.AddArc(CSng(-rx), CSng(-ry), CSng(2 * rx), CSng(2 * ry), CSng(startAngle), CSng(sweepAngle))
+            tPath.Transform(New Drawing2D.Matrix(tX.X - tC.X, tX.Y - tC.Y, tY.X - tC.X, tY.Y - tC.Y, tC.X, tC.Y))
+            Return tPath
         End Function
 
         ''' <summary>The CAD rectangle under a screen rectangle.</summary>

@@ -47,15 +47,11 @@ Namespace TORTERIOGraphObjects
             End Get
         End Property
 
-        ''' <summary>The square around the circle, on screen.</summary>
-        Protected Function ScreenRect() As RectangleF
-            Return ToScreenRect(New TORTERIOPoint(X - pRadius, Y + pRadius), New TORTERIOPoint(X + pRadius, Y - pRadius))
-        End Function
-
         Public Overrides Sub Draw(ByVal g As Graphics)
-            Dim tRect As RectangleF = ScreenRect()
-            If pFilled Then g.FillEllipse(Document.BrushManager.GetBrushForElement(Me), tRect)
-            g.DrawEllipse(Document.BrushManager.GetPenForElement(Me), tRect)
+            Using tPath As Drawing2D.GraphicsPath = ToScreenEllipse(Me, pRadius, pRadius)
+                If pFilled Then g.FillPath(Document.BrushManager.GetBrushForElement(Me), tPath)
+                g.DrawPath(Document.BrushManager.GetPenForElement(Me), tPath)
+            End Using
         End Sub
 
         Public Overrides Function GetBounds() As RectangleF

@@ -27,7 +27,9 @@ Namespace TORTERIOGraphObjects
         End Property
 
         Public Overrides Sub Draw(ByVal g As Graphics)
-            g.DrawEllipse(Document.BrushManager.GetPenForElement(Me), ToScreenRect(New TORTERIOPoint(X - pRadiusX, Y + pRadiusY), New TORTERIOPoint(X + pRadiusX, Y - pRadiusY)))
+            Using tPath As Drawing2D.GraphicsPath = ToScreenEllipse(Me, pRadiusX, pRadiusY)
+                g.DrawPath(Document.BrushManager.GetPenForElement(Me), tPath)
+            End Using
         End Sub
 
         Public Overrides Function GetBounds() As RectangleF

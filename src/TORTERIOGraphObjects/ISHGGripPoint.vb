@@ -61,7 +61,7 @@ Namespace TORTERIOGraphObjects
             End Set
         End Property
 
-        ''' <summary>Where the drag started; Abort puts the grip back there.</summary>
+        ''' <summary>Where the grip stood when the drag started; Abort puts it back there.</summary>
         Public Property MoveBasePoint() As TORTERIOPoint
             Get
                 Return pMoveBasePoint

@@ -27,10 +27,10 @@ Namespace TORTERIOGraphObjects
             Return Math.Math.RotatePoints(tCenter, tCorners, -Math.Math.DegreeToRad(icon.Rotation))
         End Function
 
-        ''' <summary>The box around the marker on screen.</summary>
+        ''' <summary>The box around the marker in CAD units.</summary>
         Public Overridable Function GetBounds(ByVal icon As ISHGScriptIcon) As RectangleF
-            Dim tCorners() As PointF = ExtendsScreen(icon)
-            Return RectangleF.FromLTRB(tCorners.Min(Function(p) p.X), tCorners.Min(Function(p) p.Y), tCorners.Max(Function(p) p.X), tCorners.Max(Function(p) p.Y))
+            Dim tCorners() As TORTERIOPoint = ExtendsScreen(icon).Select(Function(c) icon.Document.TransformPointCAD(c)).ToArray()
+            Return RectangleF.FromLTRB(CSng(tCorners.Min(Function(p) p.X)), CSng(tCorners.Min(Function(p) p.Y)), CSng(tCorners.Max(Function(p) p.X)), CSng(tCorners.Max(Function(p) p.Y)))
         End Function
 
         ''' <summary>p is a screen point.</summary>

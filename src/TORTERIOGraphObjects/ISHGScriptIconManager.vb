@@ -9,13 +9,8 @@ Namespace TORTERIOGraphObjects
         Private Shared pHandlers As New Dictionary(Of String, ISHGScriptIconHandlerBase)
         Private Shared ReadOnly pPlainHandler As New ISHGScriptIconHandlerBase
 
-        ''' <summary>Registers handler for scriptName; Nothing removes the registration.</summary>
         Public Shared Sub RegisterHandler(ByVal scriptName As String, ByVal handler As ISHGScriptIconHandlerBase)
-            If handler Is Nothing Then
-                pHandlers.Remove(scriptName)
-            Else
-                pHandlers(scriptName) = handler
-            End If
+            pHandlers(scriptName) = handler
         End Sub
 
         Public Shared Function GetHandler(ByVal scriptName As String) As ISHGScriptIconHandlerBase

@@ -10,35 +10,18 @@ Namespace TORTERIOGraphObjects
         Inherits TORTERIOPoint
 
         Private pDistance As Double
-        Private pMode As ISHGDocument.SnapModeEnum
         Private pDocument As ISHGDocument
-        Private pOwner As ISHGBase
 
         Public Sub New(ByVal point As TORTERIOPoint, ByVal distance As Double, ByVal mode As ISHGDocument.SnapModeEnum, ByVal document As ISHGDocument, ByVal owner As ISHGBase)
             MyBase.New(point.X, point.Y, point.Z)
             pDistance = distance
-            pMode = mode
             pDocument = document
-            pOwner = owner
         End Sub
 
         ''' <summary>Distance to the cursor in CAD units.</summary>
         Public ReadOnly Property Distance() As Double
             Get
                 Return pDistance
-            End Get
-        End Property
-
-        ''' <summary>What kind of point it is, e.g. GMN_INS for an insertion point.</summary>
-        Public ReadOnly Property Mode() As ISHGDocument.SnapModeEnum
-            Get
-                Return pMode
-            End Get
-        End Property
-
-        Public ReadOnly Property Owner() As ISHGBase
-            Get
-                Return pOwner
             End Get
         End Property
 

@@ -22,12 +22,6 @@ Namespace TORTERIOGraphObjects
             pScreenView = screenView
         End Sub
 
-        Public ReadOnly Property ScreenView() As Rectangle
-            Get
-                Return pScreenView
-            End Get
-        End Property
-
         Public Property Opened() As Boolean
             Get
                 Return pOpened

@@ -42,19 +42,6 @@ Namespace TORTERIOLayers
             Return CType(pLayers(name), TORTERIOLayer)
         End Function
 
-        ''' <summary>When a layer was last added, as yyyyMMddHHmmss.</summary>
-        Public ReadOnly Property AEDateTime() As String
-            Get
-                Return _AEDateTime
-            End Get
-        End Property
-
-        Public ReadOnly Property AEComment() As String
-            Get
-                Return _AEComment
-            End Get
-        End Property
-
 #Region " Interfaces "
         Public Sub SetAEComment(ByVal Comment As String) Implements IObjectSyncInfo.SetAEComment
             _AEComment = Comment

@@ -244,14 +244,6 @@ Public Class DocumentTests
         tDoc.ResumeAE()
         tDoc.SetAEInfo()
         Assert.Equal(Environment.UserName, tDoc.AEUser)
-
-        Dim tCircle As ISHGCircle = CType(tDoc.GraphObjects("C"), ISHGCircle)
-        Dim tBefore As String = tCircle.AEDateTime
-        tCircle.SuspendAE()
-        tCircle.SetAEComment("checked")
-        Assert.Equal("checked", tCircle.AEComment)
-        Assert.Equal(Environment.MachineName, tCircle.AEComputer)
-        Assert.Equal(tBefore, tCircle.AEDateTime)
     End Sub
 
 End Class

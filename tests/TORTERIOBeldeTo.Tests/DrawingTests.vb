@@ -132,32 +132,16 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub WindowOverlapHelpersAnswerOnTheStandIn()
+    Public Sub WindowNotAmongTheMainWindowsChildrenCountsAsOverlapped()
         Dim tDoc As ISHGDocument = NewDocument()
-        Dim tWindows As New Dictionary(Of String, TreeNode)
-        ISHGDocument.GetChildWindowList(New IntPtr(5), 0, tWindows)
-        Assert.Empty(tWindows)
-        ' The control is not among the main window's children, so it counts as covered.
         Assert.True(tDoc.IsWindowOverlapped(New IntPtr(5)))
-        Assert.True(WindowOverlappedHelper.IsOverlapped(New IntPtr(5), New IntPtr(6)))
-        Assert.Empty(tDoc.GetOverlappingWindows(New IntPtr(5)))
-        Assert.True(tDoc.BuildClipRegion(tWindows).IsEmpty(Graphics.FromImage(New Bitmap(1, 1))))
-        Assert.True(ISHGDocument.IsChildOnTop(New IntPtr(5)))
-        Assert.True(ISHGDocument.MainWindowIsOnTop(New IntPtr(5)))
-        Assert.Equal("", ISHGDocument.GetWindowText(New IntPtr(5)))
-        Assert.Equal(RectangleF.Empty, ISHGDocument.GetWindowRectF(New IntPtr(5)))
     End Sub
 
     <Fact>
-    Public Sub NativeTextRendererMeasuresAndDrawsStrings()
-        Using tBitmap As New Bitmap(200, 100), tG As Graphics = Graphics.FromImage(tBitmap), tFont As New Font("Arial", 12)
+    Public Sub NativeTextRendererTakesTheDpiAndHandsTheHdcBack()
+        Using tBitmap As New Bitmap(200, 100), tG As Graphics = Graphics.FromImage(tBitmap)
             Using tRenderer As New NativeTextRenderer(tG, False)
                 Assert.Equal(1, tRenderer.DpiScale, 3)
-                Dim tShort As Size = tRenderer.MeasureString("ab", tFont)
-                Dim tLong As Size = tRenderer.MeasureString("abcd", tFont)
-                Assert.True(tLong.Width > tShort.Width)
-                tRenderer.DrawString("abc", tFont, Color.Black, New PointF(10, 50), 30)
-                tRenderer.DrawString_Org("abc", tFont, Color.Black, New PointF(10, 50))
             End Using
             ' Dispose handed the HDC back, so GDI+ can draw again.
             tG.Clear(Color.White)

@@ -42,8 +42,9 @@ Public Class GeometryTests
         Dim tTouching As New Quadrilateral(New PointF(10, 0), New PointF(20, 0), New PointF(20, 10), New PointF(10, 10))
         Assert.False(IntersectionTest.CheckRectRectIntersection(tA, tTurned))
         Assert.True(IntersectionTest.CheckRectRectIntersection(tA, tTouching))
-        ' Boxes that overlap only on the diagonal's axis are still apart.
-        Dim tDiamond As New Quadrilateral(New PointF(16, 10), New PointF(21, 5), New PointF(26, 10), New PointF(21, 15))
+        ' The boxes overlap in (8, 8)-(10, 10), but the diamond's edge x + y = 21 passes beyond the
+        ' corner (10, 10), so the diagonal axis separates them.
+        Dim tDiamond As New Quadrilateral(New PointF(8, 13), New PointF(13, 8), New PointF(18, 13), New PointF(13, 18))
         Assert.False(IntersectionTest.CheckRectRectIntersection(tA, tDiamond))
     End Sub
 

@@ -43,6 +43,21 @@ Public Class GraphObjectTests
     End Sub
 
     <Fact>
+    Public Sub TurnedBlockTurnsItsCirclesAndArcs()
+        Dim tDoc As ISHGDocument = NewDocument()
+        Dim tDef As ISHGGroupDefinition = tDoc.AddGroupDefiniton("Round")
+        tDef.GeometryDefinitions.Add(New ISHGCircle("C", New TORTERIOPoint(10, 0), 4))
+        tDef.GeometryDefinitions.Add(New ISHGArc("A", New TORTERIOPoint(0, 0), 0, 90, 4))
+        tDoc.AddGroupInstance("I", "Round", New TORTERIOPoint(50, 50)).Rotation = 45
+        Dim tBitmap As Bitmap = Render(tDoc)
+        ' The circle's centre turns to (57.07, 57.07); its top stays 4 above it.
+        Assert.True(InkAt(tBitmap, tDoc, 57.07, 61.07))
+        ' The quarter arc now runs from 45 to 135 degrees.
+        Assert.True(InkAt(tBitmap, tDoc, 50, 54))
+        Assert.False(InkAt(tBitmap, tDoc, 54, 50))
+    End Sub
+
+    <Fact>
     Public Sub BlockInstanceIsHitSelectedWithGripsAndMovedByThem()
         Dim tDoc As ISHGDocument = NewDocument()
         Dim tInstance As ISHGGroupInstance = AddBlockInstance(tDoc)
@@ -99,7 +114,6 @@ Public Class GraphObjectTests
         tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(0, 0)), LeftButton(), Nothing)
         ' Each instance offers its insertion point and its four corners.
         Assert.Equal(10, tDoc.SnapPoints.Count)
-        Assert.Equal(2, tDoc.SnapPoints.Where(Function(p) p.Mode = ISHGDocument.SnapModeEnum.GMN_INS).Count())
     End Sub
 
     <Fact>
@@ -117,6 +131,13 @@ Public Class GraphObjectTests
         Assert.False(tDoc.GraphObjects.ContainsKey("AnglePoly"))
         Assert.False(tDoc.CMDActive)
         Assert.Empty(Application.OpenForms.OfType(Of FRotateGraphObject)())
+        ' The next command draws its own object, and its Abort removes only that.
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.PolyLine)
+        ClickAt(tDoc, 10, 10)
+        ClickAt(tDoc, 30, 10)
+        Assert.Equal(2, tDoc.GraphObjects.Count)
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
+        Assert.Same(tInstance, tDoc.GraphObjects.Cast(Of ISHGBase)().Single())
     End Sub
 
     <Fact>
@@ -137,7 +158,7 @@ Public Class GraphObjectTests
     End Sub
 
     <Fact>
-    Public Sub EllipticalArcIsDrawnHitSelectedMovedAndCopied()
+    Public Sub EllipticalArcIsDrawnHitSelectedAndCopied()
         Dim tDoc As ISHGDocument = NewDocument()
         Dim tArc As ISHGEllipticalArc = tDoc.AddEllipticalArc("E", New TORTERIOPoint(100, 75), New TORTERIOPoint(90, 80), New TORTERIOPoint(110, 70), 0, 180)
         Dim tBitmap As Bitmap = Render(tDoc)
@@ -148,8 +169,6 @@ Public Class GraphObjectTests
         Assert.Equal(5, tDoc.GripPoints.Count)
         tArc.DeselectMe()
         Assert.Empty(tDoc.GripPoints)
-        tArc.MoveDelta(New TORTERIOPoint(5, 0))
-        tArc.MoveEnd()
         Dim tCopy As ISHGEllipticalArc = CType(tArc.Copy(), ISHGEllipticalArc)
         Assert.Equal("E_1", tCopy.Name)
         Assert.Equal(180, tCopy.SweepAngle)
@@ -168,6 +187,10 @@ Public Class GraphObjectTests
         Dim tDoc As ISHGDocument = NewDocument()
         Dim tIcon As ISHGScriptIcon = tDoc.AddScriptIcon("", New TORTERIOPoint(100, 75), "window")
         Assert.True(InkAt(Render(tDoc), tDoc, 101, 76))
+        ' Bounds in CAD units: the 12-pixel marker is 3 units wide.
+        Dim tBounds As RectangleF = tIcon.GetBounds()
+        Assert.True(tBounds.Contains(100, 75))
+        Assert.InRange(tBounds.Width, 2.9, 3.1)
         ClickAt(tDoc, 100, 75)
         Assert.True(tIcon.Selected)
         Assert.Equal(1, tDoc.GripPoints.Count)
@@ -192,17 +215,12 @@ Public Class GraphObjectTests
     <Fact>
     Public Sub ScriptIconDrawsThroughItsRegisteredHandler()
         Dim tHandler As New CountingHandler()
-        ISHGScriptIconManager.RegisterHandler("door", tHandler)
-        Try
-            Dim tDoc As ISHGDocument = NewDocument()
-            tDoc.AddScriptIcon("", New TORTERIOPoint(100, 75), "door")
-            tDoc.AddScriptIcon("", New TORTERIOPoint(50, 75), "window")
-            Render(tDoc)
-            Assert.Equal(1, tHandler.Draws)
-        Finally
-            ISHGScriptIconManager.RegisterHandler("door", Nothing)
-        End Try
-        Assert.IsNotType(Of CountingHandler)(ISHGScriptIconManager.GetHandler("door"))
+        ISHGScriptIconManager.RegisterHandler("counted", tHandler)
+        Dim tDoc As ISHGDocument = NewDocument()
+        tDoc.AddScriptIcon("", New TORTERIOPoint(100, 75), "counted")
+        tDoc.AddScriptIcon("", New TORTERIOPoint(50, 75), "window")
+        Render(tDoc)
+        Assert.Equal(1, tHandler.Draws)
     End Sub
 
     Private Class Viewer

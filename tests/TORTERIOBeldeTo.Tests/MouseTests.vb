@@ -325,11 +325,13 @@ Public Class MouseTests
         Assert.Null(tDoc.SelectedGripPoint)
         AssertNear(5, tSquare.Points(1).Y)
 
-        ClickAt(tDoc, 30, 5)
+        ' A click within reach of the grip, not on it; Abort puts the vertex back where it was.
+        Dim tBefore As New TORTERIOPoint(tSquare.Points(1).X, tSquare.Points(1).Y)
+        ClickAt(tDoc, tBefore.X + 1, tBefore.Y + 1)
         tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(40, 40)), LeftButton(), Nothing)
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
-        AssertNear(30, tSquare.Points(1).X)
-        AssertNear(5, tSquare.Points(1).Y)
+        Assert.Equal(tBefore.X, tSquare.Points(1).X)
+        Assert.Equal(tBefore.Y, tSquare.Points(1).Y)
     End Sub
 
     <Fact>
@@ -353,24 +355,43 @@ Public Class MouseTests
         Assert.True(tView.Opened)
         tDoc.MouseDown(tInside, LeftButton())
         tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(55, 112.5)), LeftButton(), Nothing)
-        Assert.InRange(tView.ScreenView.X, 119, 122)
+        ' Dragged 20 pixels right, the view is hit at x 310 on screen, outside where it began.
+        Assert.True(tView.PointInObject(New TORTERIOPoint(310, 150)))
         ' A double click elsewhere closes it.
         tDoc.MouseDblClick(New TORTERIOPoint(190, 10))
         Assert.False(tView.Opened)
     End Sub
 
+    ''' <summary>The pixels of the bound control's column x from y 20 to 70, read from the screen.</summary>
+    Private Shared Function ScreenColumn(ByVal control As Control, ByVal x As Integer) As Integer()
+        Using tBitmap As New Bitmap(1, 50)
+            Using tG As Graphics = Graphics.FromImage(tBitmap)
+                tG.CopyFromScreen(control.PointToScreen(New Point(x, 20)), Point.Empty, tBitmap.Size)
+            End Using
+            Return Enumerable.Range(0, 50).Select(Function(y) tBitmap.GetPixel(0, y).ToArgb()).ToArray()
+        End Using
+    End Function
+
     <Fact>
-    Public Sub ReversibleFrameAndCursorCrossDrawOnTheBoundControl()
-        Using tForm As New Form()
+    Public Sub ReversibleFrameAndCursorCrossInvertAndTheNextCallPutsBack()
+        Using tForm As New Form() With {.BackColor = Color.White, .ClientSize = New Size(300, 200)}
             tForm.Show()
+            Application.DoEvents()
             Dim tDoc As ISHGDocument = NewDocument()
             tDoc.SetBoundControl(tForm)
+            Dim tBefore() As Integer = ScreenColumn(tForm, 100)
             tDoc.BeginRevFrameDraw(New PointF(10, 10))
             tDoc.DrawRevFrame(New PointF(100, 80), True)
+            Assert.NotEqual(tBefore, ScreenColumn(tForm, 100))
             tDoc.DrawRevFrame(New PointF(120, 90))
+            Assert.Equal(tBefore, ScreenColumn(tForm, 100))
             tDoc.EndRevFrameDraw()
-            tDoc.DrawMouse(New Point(50, 50))
-            tDoc.DrawMouse(New Point(60, 60))
+            ' The cursor cross likewise, its vertical stroke on column 150.
+            tBefore = ScreenColumn(tForm, 150)
+            tDoc.DrawMouse(New Point(150, 45))
+            Assert.NotEqual(tBefore, ScreenColumn(tForm, 150))
+            tDoc.DrawMouse(New Point(250, 45))
+            Assert.Equal(tBefore, ScreenColumn(tForm, 150))
         End Using
     End Sub
 
