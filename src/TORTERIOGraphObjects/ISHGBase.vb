@@ -325,7 +325,8 @@ Namespace TORTERIOGraphObjects
             Dim tX As PointF = ToScreen(New TORTERIOPoint(center.X + 1, center.Y))
             Dim tY As PointF = ToScreen(New TORTERIOPoint(center.X, center.Y + 1))
             Dim tPath As New Drawing2D.GraphicsPath
-            tPath.AddArc(CSng(-rx), CSng(-ry), CSng(2 * rx), CSng(2 * ry), CSng(startAngle), CSng(sweepAngle))
+            ' GDI+ refuses an arc of no width or height; such an object draws nothing.
+            If rx <> 0 AndAlso ry <> 0 Then tPath.AddArc(CSng(-rx), CSng(-ry), CSng(2 * rx), CSng(2 * ry), CSng(startAngle), CSng(sweepAngle))
             tPath.Transform(New Drawing2D.Matrix(tX.X - tC.X, tX.Y - tC.Y, tY.X - tC.X, tY.Y - tC.Y, tC.X, tC.Y))
             Return tPath
         End Function

@@ -730,6 +730,8 @@ Namespace TORTERIOGraphObjects
                 Next
             End If
             pRotateDelta = radDegree
+            ' The next Draw builds the transform at the new angle.
+            Matrix = Nothing
             For Each sg As ISHGSingleText In Me.TextElements
                 Dim tBase As TORTERIOPoint = _
                     TORTERIO.BeldeTo.Math.Math.RotateVector(New TORTERIOPoint(0, 0), sg.OrgBasePoint, TORTERIO.BeldeTo.Math.Math.DegreeToRad(radDegree))

@@ -124,7 +124,15 @@ Public Class GraphObjectTests
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Rotate, New Object() {tDoc.GripPoints(0)})
         Dim tForm As Form = Application.OpenForms.OfType(Of FRotateGraphObject)().Single()
         Assert.True(tDoc.GraphObjects.ContainsKey("AnglePoly"))
-        CType(tForm.Controls.OfType(Of NumericUpDown)().Single(), NumericUpDown).Value = 45
+        Dim tValue As NumericUpDown = tForm.Controls.OfType(Of NumericUpDown)().Single()
+        tValue.Value = 45
+        Render(tDoc)
+        tValue.Value = 90
+        ' The preview draws the block at the second angle: its bottom edge now points up.
+        Dim tBitmap As Bitmap = Render(tDoc)
+        Assert.True(InkAt(tBitmap, tDoc, 50, 58))
+        Assert.False(InkAt(tBitmap, tDoc, 55.66, 55.66))
+        tValue.Value = 45
         Assert.Equal(45, tInstance.Rotation)
         tForm.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Abbrechen").PerformClick()
         Assert.Equal(0, tInstance.Rotation)
