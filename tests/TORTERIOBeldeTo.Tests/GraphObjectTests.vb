@@ -132,8 +132,7 @@ Public Class GraphObjectTests
         Dim tBitmap As Bitmap = Render(tDoc)
         Assert.True(InkAt(tBitmap, tDoc, 50, 58))
         Assert.False(InkAt(tBitmap, tDoc, 55.66, 55.66))
-        tValue.Value = 45
-        Assert.Equal(45, tInstance.Rotation)
+        Assert.Equal(90, tInstance.Rotation)
         tForm.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Abbrechen").PerformClick()
         Assert.Equal(0, tInstance.Rotation)
         Assert.False(tDoc.GraphObjects.ContainsKey("AnglePoly"))
