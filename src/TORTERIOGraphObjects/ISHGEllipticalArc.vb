@@ -186,9 +186,12 @@ Namespace TORTERIOGraphObjects
                 ' Wenn wir Plotable sind darf es uns jetzt erwischen
                 If MyBase.LayerPlotable Then
 
-                    Dim topLeft As TORTERIOPoint = pTopLeft
-                    Dim bottomRight As TORTERIOPoint = pBottomRight
-                    Dim centerPoint As TORTERIOPoint = pCenter
+                    ' While moving, the arc is drawn at the held delta.
+                    Dim moveX As Double = If(pMoveDelta Is Nothing, 0, pMoveDelta.X)
+                    Dim moveY As Double = If(pMoveDelta Is Nothing, 0, pMoveDelta.Y)
+                    Dim topLeft As TORTERIOPoint = Shifted(pTopLeft, moveX, moveY)
+                    Dim bottomRight As TORTERIOPoint = Shifted(pBottomRight, moveX, moveY)
+                    Dim centerPoint As TORTERIOPoint = Shifted(pCenter, moveX, moveY)
                     Dim arcRotation As Double = Me.EllipticalArcRotation
                     Dim arcStartAngle As Double = pStartAngle
                     Dim arcEndAngle As Double = pEndAngle
@@ -316,18 +319,17 @@ Namespace TORTERIOGraphObjects
         ''' </summary>
 
         Public Overrides Function GetBounds() As RectangleF
-            ' This is the screen rectangle of the last Draw call. Before the first draw it is
-            ' empty.
-            Return pRectangle
+            ' The box between the two corners in CAD units.
+            Return RectangleF.FromLTRB(CSng(System.Math.Min(pTopLeft.X, pBottomRight.X)), CSng(System.Math.Min(pTopLeft.Y, pBottomRight.Y)), CSng(System.Math.Max(pTopLeft.X, pBottomRight.X)), CSng(System.Math.Max(pTopLeft.Y, pBottomRight.Y)))
 
         End Function
 
 
         Public Overrides Function PointInObject(ByVal Point As TORTERIOPoint) As Boolean
             Dim pointCAD As TORTERIOPoint = pDocument.TransformPointCAD(Point.ToPointF)
-            ' The distance is compared with the width of the last drawn screen rectangle. Any
-            ' point within that distance counts as inside.
-            If Math.Math.GetDist2d(Me, pointCAD) > pRectangle.Width Then
+            ' The distance from the centre is compared with the width of the box between the two
+            ' corners, both in CAD units. Any point within that distance counts as inside.
+            If Math.Math.GetDist2d(Me, pointCAD) > System.Math.Abs(pBottomRight.X - pTopLeft.X) Then
                 ' Der Punkt liegt auf alle Fälle außerhalb des Bereichs
                 Return False
             End If
@@ -338,7 +340,7 @@ Namespace TORTERIOGraphObjects
             Return -1
         End Function
         Public Overrides Function AreaIntersects(ByVal area() As TORTERIOPoint) As Boolean
-
+            Return Math.Math.PointInArea(pCenter, area) = 1
         End Function
 
         ''' <summary>
@@ -367,12 +369,11 @@ Namespace TORTERIOGraphObjects
                         Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(pScreenPoint.X, pScreenPoint.Y, 0), Document, -1, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(0))
                         CType(Document.GripPoints.Item(Me.Name & "ELLARC_" & CStr(0)), ISHGGripPoint).FixedScreen = pFixedScreen
                     Else
-                        ' The centre grip has index -1 and the corners have 1 to 4. Corners 2 and
-                        ' 3 come from the rectangle of the last Draw.
+                        ' The centre grip has index -1 and the corners have 1 to 4.
                         Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(pCenter.X, pCenter.Y, 0), Document, -1, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(0))
                         Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(pTopLeft.X, pTopLeft.Y), Document, 1, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(1))
-                        Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(pRectangle.Right, pRectangle.Top), Document, 2, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(2))
-                        Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(pRectangle.Left, pRectangle.Bottom), Document, 3, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(3))
+                        Document.GripPoints.Add(New ISHGGripPoint(GripLocation(2), Document, 2, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(2))
+                        Document.GripPoints.Add(New ISHGGripPoint(GripLocation(3), Document, 3, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(3))
                         Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(pBottomRight.X, pBottomRight.Y), Document, 4, Me, pIsReadonly), Me.Name & "ELLARC_" & CStr(4))
                     End If
                 End If
@@ -425,15 +426,35 @@ Namespace TORTERIOGraphObjects
         End Sub
 
         Public Overrides Sub MoveDelta(ByVal Point As TORTERIOPoint)
-            ' A move is only held as a delta and the geometry stays unchanged. MoveEnd drops the
-            ' delta.
+            ' A move is only held as a delta and drawn; MoveEnd moves the geometry by it.
             Me.pMoveDelta = Point
             Document.NotifySubscribers(Nothing, Nothing)
         End Sub
 
-        Public Overrides Sub MoveEnd()
-            Me.pMoveDelta = Nothing
+        Protected Overrides Sub MoveBy(ByVal dx As Double, ByVal dy As Double)
+            MyBase.MoveBy(dx, dy)
+            pCenter = Shifted(pCenter, dx, dy)
+            pTopLeft = Shifted(pTopLeft, dx, dy)
+            pBottomRight = Shifted(pBottomRight, dx, dy)
+            pStartPoint = Shifted(pStartPoint, dx, dy)
+            pEndPoint = Shifted(pEndPoint, dx, dy)
         End Sub
+
+        Private Shared Function Shifted(ByVal p As TORTERIOPoint, ByVal dx As Double, ByVal dy As Double) As TORTERIOPoint
+            If p Is Nothing Then Return Nothing
+            Return New TORTERIOPoint(p.X + dx, p.Y + dy, p.Z)
+        End Function
+
+        ''' <summary>The CAD point of a grip: -1 the centre, 1 to 4 the corners of the box.</summary>
+        Private Function GripLocation(ByVal index As Integer) As TORTERIOPoint
+            Select Case index
+                Case 1 : Return pTopLeft
+                Case 2 : Return New TORTERIOPoint(pBottomRight.X, pTopLeft.Y)
+                Case 3 : Return New TORTERIOPoint(pTopLeft.X, pBottomRight.Y)
+                Case 4 : Return pBottomRight
+                Case Else : Return pCenter
+            End Select
+        End Function
 
         Public Overrides Sub RotateDelta(ByVal radDegree As Double)
         End Sub
@@ -442,6 +463,15 @@ Namespace TORTERIOGraphObjects
         End Sub
 
         Public Sub MoveGripPoint(ByVal GripPoint As ISHGGripPoint, ByVal Point As TORTERIOPoint) Implements IGripPointMove.MoveGripPoint
+            ' The arc is moved by the grip's offset, and its other grips go with it.
+            Dim tFrom As TORTERIOPoint = GripLocation(GripPoint.Index)
+            MoveBy(Point.X - tFrom.X, Point.Y - tFrom.Y)
+            For Each tGrip As ISHGGripPoint In Document.GripPoints
+                If tGrip.BaseObject Is Me Then
+                    tGrip.X = GripLocation(tGrip.Index).X
+                    tGrip.Y = GripLocation(tGrip.Index).Y
+                End If
+            Next
         End Sub
 
         Public Overrides Function Copy() As Object
@@ -449,14 +479,11 @@ Namespace TORTERIOGraphObjects
             Dim result = Document.AddEllipticalArc(CopyName(Me.Name, 0), Me.Center, pTopLeft, pBottomRight, StartAngle, SweepAngle)
             result.Filled = Filled
             result.EllipticalArcRotation = EllipticalArcRotation
-            ' The rectangle is copied so that bounds and grip points work before the copy is first
-            ' drawn.
-            result.pRectangle = pRectangle
             CopyBase(result)
             Return result
         End Function
         Public Sub PopulateSnapPoint(ByVal Point As TORTERIOPoint) Implements ISnapPointPopulate.PopulateSnapPoint
-            Math.Math.GetDist2d(Me, Point)
+            Document.SnapPoints.Add(New ISHGSnapPoint(pCenter, Math.Math.GetDist2d(Me, Point), ISHGDocument.SnapModeEnum.GMN_INS, Document, Me))
         End Sub
     End Class
 

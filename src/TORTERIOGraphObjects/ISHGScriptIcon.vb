@@ -190,9 +190,14 @@ Namespace TORTERIOGraphObjects
         End Sub
 
         Public Overrides Sub MoveEnd()
+            ' The icon moves by the held delta, which a grip move does not set. The selected grip
+            ' is then passed to the handler as both arguments. Without one the handler is not
+            ' called.
+            If pMoveDelta IsNot Nothing Then
+                X += pMoveDelta.X
+                Y += pMoveDelta.Y
+            End If
             pMoveDelta = Nothing
-            ' The delta is cleared first. The selected grip is then passed to the handler as both
-            ' arguments. Without a selected grip the handler is not called.
             Dim _grip As ISHGGripPoint = Document.SelectedGripPoint
             If _grip IsNot Nothing Then
                 ScriptHandler.MoveGripPointEnd(_grip, _grip, Me)
@@ -232,8 +237,8 @@ Namespace TORTERIOGraphObjects
         End Sub
 
         Public Overrides Function Copy() As Object
-            ' Unlike the elliptical arc, the copy is added under the same name as the original.
-            Dim result = Document.AddScriptIcon(Name, New TORTERIOPoint(X, Y), ScriptName)
+            ' The copy gets a new name from CopyName, while the original keeps its own.
+            Dim result = Document.AddScriptIcon(CopyName(Name, 0), New TORTERIOPoint(X, Y), ScriptName)
             ' Copying during a rotation carries the pending delta into the copy's rotation.
             result.Rotation = Rotation
             Dim _ISHGBase As ISHGBase = result

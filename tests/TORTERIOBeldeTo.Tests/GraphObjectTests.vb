@@ -165,20 +165,53 @@ Public Class GraphObjectTests
     End Sub
 
     <Fact>
-    Public Sub EllipticalArcIsDrawnHitSelectedAndCopied()
+    Public Sub EllipticalArcIsDrawnHitSelectedMovedAndCopied()
         Dim tDoc As ISHGDocument = NewDocument()
-        Dim tArc As ISHGEllipticalArc = tDoc.AddEllipticalArc("E", New TORTERIOPoint(100, 75), New TORTERIOPoint(90, 80), New TORTERIOPoint(110, 70), 0, 180)
+        Dim tArc As ISHGEllipticalArc = tDoc.AddEllipticalArc("E", New TORTERIOPoint(100, 75), New TORTERIOPoint(80, 85), New TORTERIOPoint(120, 65), 0, 180)
+        ' Hit test and bounds are in CAD units, before the first Draw too.
+        Assert.True(tArc.PointInObject(TORTERIOPoint.FromPointF(tDoc.TransformPoint(New TORTERIOPoint(100, 85)))))
+        Assert.Equal(New RectangleF(80, 65, 40, 20), tArc.GetBounds())
         Dim tBitmap As Bitmap = Render(tDoc)
-        Assert.True(InkAt(tBitmap, tDoc, 100, 80))
-        Assert.False(InkAt(tBitmap, tDoc, 100, 70))
-        Assert.True(tArc.PointInObject(TORTERIOPoint.FromPointF(tDoc.TransformPoint(New TORTERIOPoint(100, 76)))))
-        tArc.SelectMe()
-        Assert.Equal(5, tDoc.GripPoints.Count)
-        tArc.DeselectMe()
+        Assert.True(InkAt(tBitmap, tDoc, 100, 85))
+        Assert.False(InkAt(tBitmap, tDoc, 100, 65))
+        Assert.False(tArc.PointInObject(TORTERIOPoint.FromPointF(tDoc.TransformPoint(New TORTERIOPoint(140, 20)))))
+
+        ' Grips 2 and 3 are the other corners of the CAD box.
+        ClickAt(tDoc, 100, 85)
+        Dim tGrips = tDoc.GripPoints.Cast(Of ISHGGripPoint)().ToDictionary(Function(g) g.Index)
+        Assert.Equal(New Double() {120, 85, 80, 65}, {tGrips(2).X, tGrips(2).Y, tGrips(3).X, tGrips(3).Y})
+
+        ' Move: drawn at the delta while moving, dropped 20 up.
+        DragSelection(tDoc, ISHGDocument.DrawCommands.Move, New TORTERIOPoint(100, 85), New TORTERIOPoint(100, 105))
+        Assert.True(InkAt(Render(tDoc), tDoc, 120, 95))
+        tDoc.MouseClick(New TORTERIOPoint(100, 105), LeftButton(), False)
+        AssertNear(95, tArc.Center.Y)
+        AssertNear(95, tArc.Y)
         Assert.Empty(tDoc.GripPoints)
-        Dim tCopy As ISHGEllipticalArc = CType(tArc.Copy(), ISHGEllipticalArc)
-        Assert.Equal("E_1", tCopy.Name)
+
+        ' Copy: the copy lands 40 down under a new name, the original stays.
+        ClickAt(tDoc, 100, 105)
+        DragSelection(tDoc, ISHGDocument.DrawCommands.Copy, New TORTERIOPoint(100, 105), New TORTERIOPoint(100, 65))
+        tDoc.MouseClick(New TORTERIOPoint(100, 65), LeftButton(), False)
+        Dim tCopy As ISHGEllipticalArc = CType(tDoc.GraphObjects("E_1"), ISHGEllipticalArc)
+        AssertNear(95, tArc.Center.Y)
+        AssertNear(tArc.Center.Y - 40, tCopy.Center.Y)
         Assert.Equal(180, tCopy.SweepAngle)
+
+        ' A rectangle around the original's centre selects it alone. Dragging its grip 4 by
+        ' (10, 0) moves the arc and its other grips.
+        tDoc.MouseSelectRectangle({New TORTERIOPoint(90, 85), New TORTERIOPoint(110, 85), New TORTERIOPoint(110, 105), New TORTERIOPoint(90, 105)}, False)
+        Assert.Equal(New String() {"E"}, tDoc.SelectedObjects.Cast(Of ISHGBase)().Select(Function(o) o.Name).ToArray())
+        tGrips = tDoc.GripPoints.Cast(Of ISHGGripPoint)().ToDictionary(Function(g) g.Index)
+        ClickAt(tDoc, 120, 85)
+        ClickAt(tDoc, 130, 85)
+        AssertNear(110, tArc.Center.X)
+        AssertNear(130, tGrips(2).X)
+
+        ' A running command snaps to both centres.
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.PolyLine)
+        tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(0, 0)), LeftButton(), Nothing)
+        Assert.Equal(2, tDoc.SnapPoints.Count)
     End Sub
 
     Private Class CountingHandler
@@ -190,7 +223,7 @@ Public Class GraphObjectTests
     End Class
 
     <Fact>
-    Public Sub ScriptIconWithoutHandlerIsAMarkerThatSelectsMovesAndRotates()
+    Public Sub ScriptIconWithoutHandlerIsAMarkerThatSelectsMovesRotatesAndCopies()
         Dim tDoc As ISHGDocument = NewDocument()
         Dim tIcon As ISHGScriptIcon = tDoc.AddScriptIcon("", New TORTERIOPoint(100, 75), "window")
         Assert.True(InkAt(Render(tDoc), tDoc, 101, 76))
@@ -214,9 +247,20 @@ Public Class GraphObjectTests
         Assert.Equal(90, tIcon.Rotation)
         Assert.False(tIcon.InRotate)
 
+        ' The Move command drops the icon 20 along; the Copy command drops a copy under a new name
+        ' 20 up.
+        DragSelection(tDoc, ISHGDocument.DrawCommands.Move, New TORTERIOPoint(120, 75), New TORTERIOPoint(140, 75))
+        tDoc.MouseClick(New TORTERIOPoint(140, 75), LeftButton(), False)
+        AssertNear(140, tIcon.X)
+        ClickAt(tDoc, 140, 75)
+        DragSelection(tDoc, ISHGDocument.DrawCommands.Copy, New TORTERIOPoint(140, 75), New TORTERIOPoint(140, 95))
+        tDoc.MouseClick(New TORTERIOPoint(140, 95), LeftButton(), False)
+        AssertNear(95, CType(tDoc.GraphObjects(tIcon.Name & "_1"), ISHGScriptIcon).Y)
+        AssertNear(75, tIcon.Y)
+
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.PolyLine)
         tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(0, 0)), LeftButton(), Nothing)
-        Assert.Single(tDoc.SnapPoints)
+        Assert.Equal(2, tDoc.SnapPoints.Count)
     End Sub
 
     <Fact>

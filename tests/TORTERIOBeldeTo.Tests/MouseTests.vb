@@ -281,10 +281,7 @@ Public Class MouseTests
     ''' <summary>Select at (15, 10), start the command, pick at (10, 10), move to (30, 10), drop there.</summary>
     Private Shared Sub PickAndDrag(ByVal doc As ISHGDocument, ByVal command As String)
         ClickAt(doc, 15, 10)
-        doc.ExcecuteCmd(command)
-        doc.ExcecuteCmd(ISHGDocument.DrawCommands.Commit)
-        ClickAt(doc, 10, 10)
-        doc.MouseMove(doc.TransformPoint(New TORTERIOPoint(30, 10)), LeftButton(), Nothing)
+        DragSelection(doc, command, New TORTERIOPoint(10, 10), New TORTERIOPoint(30, 10))
     End Sub
 
     <Fact>

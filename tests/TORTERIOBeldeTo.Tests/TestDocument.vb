@@ -22,6 +22,14 @@ Friend Module TestDocument
         doc.MouseClick(tP, LeftButton(), False)
     End Sub
 
+    ''' <summary>Starts Move or Copy on the selection, picks at a CAD point and drags to another.</summary>
+    Friend Sub DragSelection(ByVal doc As ISHGDocument, ByVal command As String, ByVal pick As TORTERIOPoint, ByVal dragTo As TORTERIOPoint)
+        doc.ExcecuteCmd(command)
+        doc.ExcecuteCmd(ISHGDocument.DrawCommands.Commit)
+        ClickAt(doc, pick.X, pick.Y)
+        doc.MouseMove(doc.TransformPoint(dragTo), LeftButton(), Nothing)
+    End Sub
+
     ''' <summary>
     ''' Within half a CAD unit: a point that went to the screen and back carries the fixed offset
     ''' TransformPoint adds, a quarter unit here.
