@@ -468,8 +468,9 @@ Namespace TORTERIOGraphObjects
             MoveBy(Point.X - tFrom.X, Point.Y - tFrom.Y)
             For Each tGrip As ISHGGripPoint In Document.GripPoints
                 If tGrip.BaseObject Is Me Then
-                    tGrip.X = GripLocation(tGrip.Index).X
-                    tGrip.Y = GripLocation(tGrip.Index).Y
+                    Dim tAt As TORTERIOPoint = GripLocation(tGrip.Index)
+                    tGrip.X = tAt.X
+                    tGrip.Y = tAt.Y
                 End If
             Next
         End Sub
