@@ -68,9 +68,12 @@ Namespace TORTERIOGraphObjects
         End Property
 
         ''' <summary>
-        ''' A copy for another group instance: it is not added to the document.
+        ''' An attribute that stands in the document itself is copied into it under a new name, as
+        ''' every other kind. A block's attribute gives a copy for another group instance, which is
+        ''' not added to the document.
         ''' </summary>
         Public Overrides Function Copy() As Object
+            If Document IsNot Nothing AndAlso Document.GraphObjects(Name) Is Me Then Return MyBase.Copy()
             Return CloneObject()
         End Function
 

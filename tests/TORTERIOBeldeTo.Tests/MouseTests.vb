@@ -294,6 +294,15 @@ Public Class MouseTests
         Assert.NotEqual("A", tCopy.Name)
         AssertNear(30, tCopy.Points(0).X)
         Assert.Equal(10, CType(tDoc.GraphObjects("A"), ISHGPolyLine).Points(0).X)
+
+        ' An attribute that stands in the document is copied into it like every other kind.
+        Dim tAttribute As ISHGAttribute = tDoc.AddAttribute("AT", New TORTERIOPoint(30, 40), "Wert")
+        tAttribute.AttachedObjects = "AT"
+        ClickAt(tDoc, 30, 40)
+        DragSelection(tDoc, ISHGDocument.DrawCommands.Copy, New TORTERIOPoint(30, 40), New TORTERIOPoint(30, 10))
+        tDoc.MouseClick(New TORTERIOPoint(30, 10), LeftButton(), False)
+        AssertNear(10, CType(tDoc.GraphObjects("AT_1"), ISHGAttribute).Y)
+        Assert.Equal(40, tAttribute.Y)
     End Sub
 
     <Fact>
