@@ -34,7 +34,7 @@ Public Module Math
 	End Function
 
 	Public Function PointNormalDist(ByVal P1 As TORTERIOPoint, ByVal PointRotation As Double, ByVal dist As Double) As TORTERIOPoint
-		Return New TORTERIOPoint(CSng(P1.X + dist * System.Math.Cos(PointRotation + System.Math.PI / 2.0)), CSng(P1.Y + dist * System.Math.Sin(PointRotation + System.Math.PI / 2.0)))
+		Return New TORTERIOPoint(P1.X + dist * System.Math.Cos(PointRotation + System.Math.PI / 2.0), P1.Y + dist * System.Math.Sin(PointRotation + System.Math.PI / 2.0))
 	End Function
 
 	Public Function GetDist2d(ByRef P1 As TORTERIOPoint, ByRef P2 As TORTERIOPoint) As Double
@@ -804,11 +804,11 @@ err_Renamed:
 	End Function
 	Public Function LineOnArea(ByVal Area As ISHGPolyLine, ByVal p1 As ISHGPoint, ByVal p2 As ISHGPoint) As Boolean
 		Dim Ret As Boolean = False
-		For I As Integer = 0 To Area.Points.Length - 2
+		For I As Integer = 0 To Area.Points.Length - 1
 			If CmpPoint(p1, Area.Points(I)) Then
-				' AndAlso binds tighter than OrElse, so the previous-vertex test needs I > 0 while
-				' the next-vertex test always runs.
-				If I > 0 AndAlso CmpPoint(p2, Area.Points(I - 1)) OrElse CmpPoint(p2, Area.Points(I + 1)) Then
+				' AndAlso binds tighter than OrElse, so the previous-vertex test needs I > 0 and the
+				' next-vertex test needs a vertex after I.
+				If I > 0 AndAlso CmpPoint(p2, Area.Points(I - 1)) OrElse I < Area.Points.Length - 1 AndAlso CmpPoint(p2, Area.Points(I + 1)) Then
 					Ret = True
 
 

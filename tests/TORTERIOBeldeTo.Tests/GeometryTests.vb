@@ -32,6 +32,9 @@ Public Class GeometryTests
         Dim tOn As List(Of ISHGPolyLine) = Math.LinesOnPoly(tArea, New List(Of ISHGPolyLine) From {tLine})
         Assert.Single(tOn)
         Assert.Equal(2, tOn(0).Points.Length)
+        ' The last edge, taken from the last vertex back to the one before it, lies on the area too.
+        Dim tLastEdge As New ISHGPolyLine("E", New TORTERIOPoint() {New TORTERIOPoint(0, 2), New TORTERIOPoint(2, 2)}, False)
+        Assert.Single(Math.LinesOnPoly(tArea, New List(Of ISHGPolyLine) From {tLastEdge}))
         Assert.Equal(New List(Of ISHGPolyLine) From {tLine}, Math.PolysIntPoly(tArea, New List(Of ISHGPolyLine) From {tLine}))
     End Sub
 
