@@ -309,9 +309,9 @@ Partial Public Class ISHGDocument
 
                                 For Each tObj As ISHGBase In pCMDActiveObject
                                     tObj.MoveEnd()
-
-                                    Me.ExcecuteCmd(ISHGDocument.DrawCommands.Commit)
                                 Next
+
+                                Me.ExcecuteCmd(ISHGDocument.DrawCommands.Commit)
                             End If
 
 
@@ -537,7 +537,7 @@ Partial Public Class ISHGDocument
                 RemoveSelectedObject(CType(pGraphObjects.Item(Obj.Name), ISHGBase), False)
             End If
 
-            NotifySelectionChangedSubscribers()
+            If Notify Then NotifySelectionChangedSubscribers()
 
         End If
 

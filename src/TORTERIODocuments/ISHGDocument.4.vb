@@ -294,7 +294,8 @@ Partial Public Class ISHGDocument
             If Rotation <> 0 Then
                 pText.Rotation = Math.Math.RadToDegree(-Rotation)
             End If
-            ' Text is added scaled, with a fixed CAD height of 0.3 in every AddText overload.
+            ' Text is added scaled, with a fixed CAD height of 0.3 unless the overload with a
+            ' height is called.
             pText.Scaled = True
             pText.CadHeight = 0.3
 
@@ -327,7 +328,7 @@ Partial Public Class ISHGDocument
                 pText.Rotation = Math.Math.RadToDegree(-Rotation)
             End If
             pText.Scaled = True
-            pText.CadHeight = 0.3
+            pText.CadHeight = height
 
             Result = pText
             pGraphObjects.Add(pText, pText.Name)

@@ -888,7 +888,7 @@ Partial Public Class ISHGDocument
     ''' </summary>
     Public Declare Function GetCursorPos Lib "user32" (ByRef lpPoint As Point) As Integer
 
-    Private Declare Function BitBlt Lib "gdi32.dll" (ByVal hdcDest As IntPtr, ByVal nXDest As Integer, ByVal nYDest As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hdcSrc As IntPtr, ByVal nXSrc As Integer, ByVal nYSrc As Integer, ByVal dwRop As Integer) As Long
+    Private Declare Function BitBlt Lib "gdi32.dll" (ByVal hdcDest As IntPtr, ByVal nXDest As Integer, ByVal nYDest As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hdcSrc As IntPtr, ByVal nXSrc As Integer, ByVal nYSrc As Integer, ByVal dwRop As Integer) As Integer
 
     ''' <summary>
     '''         Retrieves the window handle to the window that has the specified
@@ -1024,7 +1024,7 @@ Partial Public Class ISHGDocument
     ''' If the function succeeds, the return value is a window HANDLE.
     ''' If no window exists, the return value is NULL.To get extended error information, call GetLastError.
     ''' </returns>
-    <Runtime.InteropServices.DllImport("user32", ExactSpelling:=True, SetLastError:=True)>
+    <Runtime.InteropServices.DllImport("user32", EntryPoint:="GetWindow", ExactSpelling:=True, SetLastError:=True)>
     Private Shared Function GetNextWindow(
         ByVal hWnd As IntPtr,
         ByVal wFlag As Integer) As IntPtr

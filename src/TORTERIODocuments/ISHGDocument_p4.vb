@@ -89,7 +89,8 @@ Namespace TORTERIODocuments
             Dim ViewPortCADSize As PointF = New PointF(pURCad.X - pLLCad.X, pURCad.Y - pLLCad.Y) 'Maße des ViewPorts
 
             ' Draw always creates its own BrushManager and sets it to Nothing at the end, so one
-            ' made by InitBrushManager does not outlast a Draw.
+            ' made by InitBrushManager is disposed and does not outlast a Draw.
+            DestryBrushManager()
             Me.BrushManager = New BrushManager(Me)
             'Überprüfung, ob BufferImage mit aktuellen Zoom/Pan-Werten erstellt wurde und ggf. neu kalkulieren
             If pShuttingDown = False AndAlso pSuspended = False AndAlso pGraphics IsNot Nothing AndAlso pGraphObjects IsNot Nothing Then
@@ -135,12 +136,12 @@ Namespace TORTERIODocuments
                     Else
                         If pBufGfx IsNot Nothing Then
                             Dim hdcDest As IntPtr = ob.GetHdc
-                            Dim hdcSrc As IntPtr = pGraphics.GetHdc
+                            Dim hdcSrc As IntPtr = pBufGfx.Graphics.GetHdc
 
                             BitBlt(hdcDest, 0, 0, CInt(pScreenWidth), CInt(pScreenHeight), hdcSrc, 0, 0, BLTROP)
 
                             ob.ReleaseHdc(hdcDest)
-                            pGraphics.ReleaseHdc(hdcSrc)
+                            pBufGfx.Graphics.ReleaseHdc(hdcSrc)
                         End If
                     End If
                     If ClipRect IsNot Nothing AndAlso ClipRect.Length > 1 AndAlso ClipRect(0) IsNot Nothing Then
@@ -322,17 +323,18 @@ Namespace TORTERIODocuments
                     End If
 
 
-                    ' GetHbitmap creates a separate GDI bitmap, which is freed with DeleteObject,
-                    ' and the memory DC is freed with DeleteDC. ob and tempBM are disposed only
-                    ' here, because without a buffer ob is the caller's pGraphics.
+                    ' GetHbitmap creates a separate GDI bitmap, which is freed with DeleteObject
+                    ' once the memory DC that holds it selected is freed with DeleteDC. ob and
+                    ' tempBM are disposed only here, because without a buffer ob is the caller's
+                    ' pGraphics.
                     If tempBM IsNot Nothing Then
                         Dim hdc_BM As IntPtr = tempBM.GetHbitmap
                         Dim hdcDest As IntPtr = pGraphics.GetHdc
                         Dim hdcSrc As IntPtr = BeldeTo.Win32.GDI.CreateCompatibleDC(hdcDest)
                         BeldeTo.Win32.GDI.SelectObject(hdcSrc, hdc_BM)
                         BitBlt(hdcDest, 0, 0, tempBM.Width, tempBM.Height, hdcSrc, 0, 0, BLTROP)
-                        BeldeTo.Win32.GDI.DeleteObject(hdc_BM)
                         BeldeTo.Win32.GDI.DeleteDC(hdcSrc)
+                        BeldeTo.Win32.GDI.DeleteObject(hdc_BM)
                         pGraphics.ReleaseHdc(hdcDest)
                         ob.Dispose()
                         tempBM.Dispose()
@@ -572,6 +574,7 @@ Namespace TORTERIODocuments
                 ' The bitmap is filled by copying what pGraphics currently shows, so this must run
                 ' before any object is drawn. With another window over the control, that copy
                 ' would contain the other window, which is why the else branch drops the buffer.
+                If pBufferImage IsNot Nothing Then pBufferImage.Dispose()
                 pBufferImage = New Bitmap(CInt(pScreenWidth), CInt(pScreenHeight), Imaging.PixelFormat.Format24bppRgb)
 
                 Dim gr As Graphics = Graphics.FromImage(pBufferImage)
@@ -612,6 +615,7 @@ Namespace TORTERIODocuments
                 If pBufGfx IsNot Nothing AndAlso pBufGfx.Graphics IsNot Nothing Then
                     pBufGfx.Graphics.Clip = ClipRegion
                 End If
+                ClipRegion.Dispose()
             End If
 
             ' TreeNode.Text holds the depth from GetChildWindowList. A window counts when it is

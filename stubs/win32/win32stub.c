@@ -15,7 +15,6 @@ typedef struct { int32_t cx, cy; } SIZE;
 API int32_t GetCursorPos(POINT *p) { if (p) { p->x = 0; p->y = 0; } return 1; }
 API void *GetWindow(void *hwnd, uint32_t cmd) { (void)hwnd; (void)cmd; return NULL; }
 API void *GetTopWindow(void *hwnd) { (void)hwnd; return NULL; }
-API void *GetNextWindow(void *hwnd, int32_t flag) { (void)hwnd; (void)flag; return NULL; }
 API int32_t IsWindowVisible(void *hwnd) { (void)hwnd; return 0; }
 API int32_t GetWindowRect(void *hwnd, RECT *r) { (void)hwnd; if (r) memset(r, 0, sizeof *r); return 0; }
 

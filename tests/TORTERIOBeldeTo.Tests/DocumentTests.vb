@@ -82,7 +82,7 @@ Public Class DocumentTests
         tDoc.AddIcon("", tP, "missing.png")
         tDoc.AddCircle("", tP, 5)
         tDoc.AddText("", tP, "a")
-        tDoc.AddText("", tP, "b", 2)
+        Assert.Equal(2, tDoc.AddText("", tP, "b", 2).CadHeight)
         tDoc.AddEllipse("", tP, New TORTERIOPoint(5, 15), New TORTERIOPoint(15, 5))
         tDoc.AddArc("", tP, 0, 90, 5)
         tDoc.AddEllipticalArc("", tP, New TORTERIOPoint(5, 15), New TORTERIOPoint(15, 5), 0, 90)

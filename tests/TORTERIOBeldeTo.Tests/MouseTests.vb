@@ -321,12 +321,20 @@ Public Class MouseTests
     End Sub
 
     <Fact>
-    Public Sub MoveDropsTheObjectAtTheNewPlace()
+    Public Sub MoveDropsTheObjectsAtTheNewPlaceWithOneCommit()
         Dim tDoc As ISHGDocument = NewDocument()
-        AddSquare(tDoc, "A", 10, 10)
+        Dim tA As ISHGPolyLine = AddSquare(tDoc, "A", 10, 10)
+        Dim tB As ISHGPolyLine = AddSquare(tDoc, "B", 40, 40)
+        ' Where the two squares stand at each Commit.
+        Dim tAtCommit As New List(Of Double)
+        tDoc.SetCommandCommitAbortEventHandler(Sub(s, e) If e.Command = ISHGDocument.DrawCommands.Commit Then tAtCommit.AddRange({tA.Points(0).X, tB.Points(0).X}))
+        tDoc.SelectionMode = ISHGDocument.SelectionModeEnum.MultiSelection
+        ClickAt(tDoc, 45, 40)
         PickAndDrag(tDoc, ISHGDocument.DrawCommands.Move)
         tDoc.MouseClick(New TORTERIOPoint(30, 10), LeftButton(), False)
-        AssertNear(30, CType(tDoc.GraphObjects("A"), ISHGPolyLine).Points(0).X)
+        Assert.Equal(2, tAtCommit.Count)
+        AssertNear(30, tAtCommit(0))
+        AssertNear(60, tAtCommit(1))
     End Sub
 
     <Fact>
