@@ -257,6 +257,13 @@ Namespace TORTERIOGraphObjects
                     If Not pFixedScreen Then
                         screenTopLeft = pDocument.TransformPoint(topLeft)
                         screenBottomRight = pDocument.TransformPoint(bottomRight)
+                    Else
+                        ' A fixed-screen arc keeps its centre on the screen point recorded when
+                        ' FixedScreen was set; its corners keep their screen offsets from it.
+                        Dim tShift As New SizeF(CSng(pScreenPoint.X) - screenCenter.X, CSng(pScreenPoint.Y) - screenCenter.Y)
+                        screenTopLeft = PointF.Add(pDocument.TransformPoint(topLeft), tShift)
+                        screenBottomRight = PointF.Add(pDocument.TransformPoint(bottomRight), tShift)
+                        screenCenter = PointF.Add(screenCenter, tShift)
                     End If
 
 
@@ -304,6 +311,8 @@ Namespace TORTERIOGraphObjects
                         ' Graphics rotated.
                         g.ResetTransform()
                         g.Transform = oldTransform
+                        oldTransform.Dispose()
+                        ioDeltaTransform.Dispose()
                     End Try
 
 
@@ -480,6 +489,11 @@ Namespace TORTERIOGraphObjects
             Dim result = Document.AddEllipticalArc(CopyName(Me.Name, 0), Me.Center, pTopLeft, pBottomRight, StartAngle, SweepAngle)
             result.Filled = Filled
             result.EllipticalArcRotation = EllipticalArcRotation
+            result.EndAngle = EndAngle
+            result.MainAngle = MainAngle
+            result.MinorAngle = MinorAngle
+            result.StartPoint = StartPoint
+            result.EndPoint = EndPoint
             CopyBase(result)
             Return result
         End Function

@@ -227,11 +227,11 @@ Namespace TORTERIOGraphObjects
 
         Private ReadOnly Property TextElements() As List(Of ISHGSingleText)
             Get
-                ' Rebuilt when missing, or when there are fewer cached texts than attributes,
-                ' meaning attributes were added since. The list is the definition's texts joined
-                ' with this instance's attributes. Union drops entries that compare equal.
+                ' Rebuilt when missing, or when an attribute is not in the cached list, meaning
+                ' attributes were added since. The list is the definition's texts joined with this
+                ' instance's attributes. Union drops entries that compare equal.
                 If Me.pTextElements Is Nothing OrElse _
-                   (Not Me.Attributes Is Nothing AndAlso Me.pTextElements.Count < Me.Attributes.Count) Then
+                   (Not Me.Attributes Is Nothing AndAlso Not Me.Attributes.Cast(Of ISHGSingleText)().All(AddressOf Me.pTextElements.Contains)) Then
 
                     Dim GeomDef As ISHGGroupDefinition = _
                         CType(Document.GeomGroupDefinitions(BlockName), ISHGGroupDefinition)
@@ -361,8 +361,10 @@ Namespace TORTERIOGraphObjects
                         For i As Integer = 0 To _Extends.Length - 1
                             newRect(i) = TORTERIO.BeldeTo.Math.Math.RotateVector(halfPoint, TORTERIOPoint.FromPointF(newRect(i)), TORTERIO.BeldeTo.Math.Math.DegreeToRad(-Rotation)).ToPointF
                         Next
-                        g.FillPolygon(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), newRect)
-                        g.DrawPolygon(New Pen(Color.Red, 2), newRect)
+                        Using tBrush As New SolidBrush(Color.FromArgb(128, 200, 0, 0)), tPen As New Pen(Color.Red, 2)
+                            g.FillPolygon(tBrush, newRect)
+                            g.DrawPolygon(tPen, newRect)
+                        End Using
                     End If
                 End If
             Catch ex As Exception
@@ -386,8 +388,8 @@ Namespace TORTERIOGraphObjects
                 Dim dY As Double = TORTERIO.BeldeTo.Math.Math.GetDist2d(tExtends(3), tExtends(0))
                 Return New RectangleF(CSng(tExtends(0).X), CSng(tExtends(0).Y), CSng(dX), CSng(dY))
             Else
-                ' Without extents, the rectangle is built from the base point alone.
-                Return New RectangleF(CSng(Me.pBasePoint.X), CSng(Me.pBasePoint.Y), CSng(Me.pBasePoint.X), CSng(Me.pBasePoint.Y))
+                ' Without extents, the rectangle is the base point alone, with no size.
+                Return New RectangleF(CSng(Me.pBasePoint.X), CSng(Me.pBasePoint.Y), 0, 0)
             End If
 
         End Function

@@ -154,12 +154,19 @@ Public Class GraphObjectTests
         ClickAt(tDoc, 55, 52)
         tDoc.SnapMode = ISHGDocument.SnapModeEnum.AngleSnap15
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Rotate, New Object() {tDoc.GripPoints(0)})
+        ' An attribute added once the texts are gathered turns with the others: at half the first
+        ' one's place, it stays there.
+        Dim tHalf As New ISHGAttribute("H", New TORTERIOPoint(4, 1), "half")
+        tInstance.Attributes.Add(tHalf)
         ' 37 degrees from the grip snaps to 30.
         Dim tAngle As Double = 37 * System.Math.PI / 180
         Dim tAt As New TORTERIOPoint(50 + 20 * System.Math.Cos(tAngle), 50 + 20 * System.Math.Sin(tAngle))
         tDoc.MouseMove(tDoc.TransformPoint(tAt), LeftButton(), Nothing)
         tDoc.MouseClick(tAt, LeftButton(), False)
         Assert.Equal(30, tInstance.Rotation)
+        Dim tFirst As ISHGAttribute = CType(tInstance.Attributes(0), ISHGAttribute)
+        AssertNear(tFirst.X / 2, tHalf.X)
+        AssertNear(tFirst.Y / 2, tHalf.Y)
         Assert.False(tDoc.GraphObjects.ContainsKey("AnglePoly"))
         Assert.False(tDoc.CMDActive)
     End Sub
@@ -189,7 +196,13 @@ Public Class GraphObjectTests
         AssertNear(95, tArc.Y)
         Assert.Empty(tDoc.GripPoints)
 
-        ' Copy: the copy lands 40 down under a new name, the original stays.
+        ' Copy: the copy lands 40 down under a new name with the same angles and end points, the
+        ' original stays.
+        tArc.EndAngle = 180
+        tArc.MainAngle = 10
+        tArc.MinorAngle = 100
+        tArc.StartPoint = New TORTERIOPoint(120, 95)
+        tArc.EndPoint = New TORTERIOPoint(80, 95)
         ClickAt(tDoc, 100, 105)
         DragSelection(tDoc, ISHGDocument.DrawCommands.Copy, New TORTERIOPoint(100, 105), New TORTERIOPoint(100, 65))
         tDoc.MouseClick(New TORTERIOPoint(100, 65), LeftButton(), False)
@@ -197,6 +210,9 @@ Public Class GraphObjectTests
         AssertNear(95, tArc.Center.Y)
         AssertNear(tArc.Center.Y - 40, tCopy.Center.Y)
         Assert.Equal(180, tCopy.SweepAngle)
+        Assert.Equal(New Double() {180, 10, 100}, {tCopy.EndAngle, tCopy.MainAngle, tCopy.MinorAngle})
+        AssertNear(55, tCopy.StartPoint.Y)
+        AssertNear(80, tCopy.EndPoint.X)
 
         ' A rectangle around the original's centre selects it alone. Dragging its grip 4 by
         ' (10, 0) moves the arc and its other grips.
@@ -212,6 +228,14 @@ Public Class GraphObjectTests
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.PolyLine)
         tDoc.MouseMove(tDoc.TransformPoint(New TORTERIOPoint(0, 0)), LeftButton(), Nothing)
         Assert.Equal(2, tDoc.SnapPoints.Count)
+        tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
+
+        ' A fixed-screen arc stays where it stood on the screen when the view pans 20 units.
+        tDoc.AddEllipticalArc("F", New TORTERIOPoint(30, 30), New TORTERIOPoint(20, 40), New TORTERIOPoint(40, 20), 0, 180).FixedScreen = True
+        tDoc.SetViewPortCAD(20, 0, 220, 150)
+        tBitmap = Render(tDoc)
+        Assert.True(InkAt(tBitmap, tDoc, 50, 40))
+        Assert.False(InkAt(tBitmap, tDoc, 30, 40))
     End Sub
 
     Private Class CountingHandler
