@@ -347,8 +347,10 @@ As Boolean
     ''' caller must not use or delete it afterwards.
     ''' </summary>
     Public Function MeasureString(ByVal str As String, ByVal hFont As IntPtr) As System.Drawing.Size
-        SelectObject(Me._hdc, hFont)
+        Dim previousFont As Integer = SelectObject(Me._hdc, hFont)
         MeasureString = Me.MeasureString(str)
+        ' Deselected first, because GDI must not delete an object still selected into a DC.
+        SelectObject(Me._hdc, previousFont)
         DeleteObject(hFont)
     End Function
 
@@ -429,8 +431,8 @@ As Boolean
                 If shadowColor = Nothing Then shadowColor = Color.White
                 Me.SetTextColor(shadowColor)
 
-                TextOut(Me._hdc, pMt.X / scaleX + Me.MapModeCorrectionX, _
-                        pMt.Y / scaleY + Me.MapModeCorrectionX, str, str.Length)
+                TextOut(Me._hdc, pMt.X / scaleX / breitenFaktor + Me.MapModeCorrectionX, _
+                        pMt.Y / scaleY + Me.MapModeCorrectionY, str, str.Length)
             End If
 
             Me.SetTextColor(color)
@@ -568,13 +570,16 @@ As Boolean
                 Dim hFillBrush As IntPtr = CreateBrush(color)
                 Dim hFillPen As IntPtr = CreatePen(color)
 
-                Win32.GDI.SelectObject(Me._hdc, hFillBrush)
-                Win32.GDI.SelectObject(Me._hdc, hFillPen)
+                Dim previousBrush As IntPtr = Win32.GDI.SelectObject(Me._hdc, hFillBrush)
+                Dim previousPen As IntPtr = Win32.GDI.SelectObject(Me._hdc, hFillPen)
 
                 ' Each glyph figure is a separate polygon; holes such as the inside of an O
                 ' depend on the DC's polygon fill mode.
                 Win32.GDI.PolyPolygon(Me._hdc, pointarray, polyCounts.ToArray, polyCounts.Count)
 
+                ' Deselected first, because GDI must not delete an object still selected into a DC.
+                Win32.GDI.SelectObject(Me._hdc, previousBrush)
+                Win32.GDI.SelectObject(Me._hdc, previousPen)
                 Win32.GDI.DeleteObject(hFillBrush)
                 Win32.GDI.DeleteObject(hFillPen)
 
@@ -584,6 +589,7 @@ As Boolean
             End If
             SelectObject(Me._hdc, previousFont)
             DeleteObject(hFont)
+            font2.Dispose()
         End If
     End Sub
 
