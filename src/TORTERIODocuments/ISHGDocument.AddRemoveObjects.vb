@@ -36,8 +36,8 @@ Partial Public Class ISHGDocument
         Static LastView As System.Drawing.Rectangle = Nothing
         Static FirstCall As Boolean
         Dim CurrentView As System.Drawing.Rectangle
-        Dim ptfTopLeft As PointF
-        Dim ptfBottomRight As PointF
+        Dim ptfBasePoint As PointF
+        Dim ptfSecPoint As PointF
 
         ' Pass Reset = True on the first call of a new drag. Otherwise the frame kept from the
         ' previous drag would be drawn again, and since the frames are reversible that would
@@ -47,15 +47,15 @@ Partial Public Class ISHGDocument
         ' DrawReversibleFrame works in screen coordinates. The base point is in drawing units, so
         ' it goes through TransformPoint to client pixels and then PointToScreen. pBoundControl
         ' must be set before this runs.
-        ptfTopLeft = CType(pBoundControl.PointToScreen(System.Drawing.Point.Round(TransformPoint(pRevFrameBasePoint))), PointF)
+        ptfBasePoint = CType(pBoundControl.PointToScreen(System.Drawing.Point.Round(TransformPoint(pRevFrameBasePoint))), PointF)
         ' SecPoint is taken to be in client pixels already, so it is only rounded and mapped to
         ' the screen.
-        ptfBottomRight = CType(pBoundControl.PointToScreen(System.Drawing.Point.Round(SecPoint)), PointF)
+        ptfSecPoint = CType(pBoundControl.PointToScreen(System.Drawing.Point.Round(SecPoint)), PointF)
 
         ' Width and height are the second point minus the base point. They are negative when the
         ' mouse is left of or above the base point, e.g. base (100,100) and mouse (60,80) give
         ' width -40 and height -20.
-        CurrentView = New System.Drawing.Rectangle(CInt(ptfTopLeft.X), CInt(ptfTopLeft.Y), CInt(ptfBottomRight.X - ptfTopLeft.X), CInt(ptfBottomRight.Y - ptfTopLeft.Y))
+        CurrentView = New System.Drawing.Rectangle(CInt(ptfBasePoint.X), CInt(ptfBasePoint.Y), CInt(ptfSecPoint.X - ptfBasePoint.X), CInt(ptfSecPoint.Y - ptfBasePoint.Y))
 
 
         If Not (FirstCall) Then

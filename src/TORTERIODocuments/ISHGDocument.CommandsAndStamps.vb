@@ -21,10 +21,10 @@ Namespace TORTERIODocuments
       Dim ContainerRectangle As TORTERIOGraphObjects.ISHGPolyLine = baseElement
       Dim retVal As New List(Of TORTERIOGraphObjects.ISHGBase)
       If ContainerRectangle IsNot Nothing Then
-        Dim containerRippleNumber = ContainerRectangle.GewerkID
+        Dim containerGewerkID = ContainerRectangle.GewerkID
         ' Only elements with CanSerialize take part. Nothing here excludes baseElement itself, so
         ' it stays a candidate when it is in GraphObjects.
-        Dim allInGewerk = GraphObjects.Cast(Of Object)().Select(Function(tBase) CType(tBase, TORTERIOGraphObjects.ISHGBase)).Where(Function(tBase) tBase.CanSerialize AndAlso tBase.GewerkID = containerRippleNumber).Select(Function(tBase) CType(tBase, TORTERIOGraphObjects.ISHGPolyLine)).ToList
+        Dim allInGewerk = GraphObjects.Cast(Of Object)().Select(Function(tBase) CType(tBase, TORTERIOGraphObjects.ISHGBase)).Where(Function(tBase) tBase.CanSerialize AndAlso tBase.GewerkID = containerGewerkID).Select(Function(tBase) CType(tBase, TORTERIOGraphObjects.ISHGPolyLine)).ToList
         If allInGewerk?.Count > 0 Then
           If maxDist <> Double.MaxValue Then
             Dim toremovePoly As New List(Of TORTERIOGraphObjects.ISHGPolyLine)

@@ -357,13 +357,11 @@ Partial Public Class ISHGDocument
     ''' <returns>Transformierter punkt</returns>
     Public Function TransformPointWithRotation(ByVal Point As TORTERIOPoint) As PointF
         Dim P1 As PointF
-        Dim p As PointF
         P1 = TransformPoint(Point)
         If RotationNullPoint IsNot Nothing Then
             ' Rotates the already transformed screen point by -Rotation about RotationNullPoint.
             ' Without a rotation centre, the unrotated point is returned.
-            p = RotatePoint(RotationNullPoint, TORTERIOPoint.FromPointF(P1), -Rotation).ToPointF
-            Return p
+            Return RotatePoint(RotationNullPoint, TORTERIOPoint.FromPointF(P1), -Rotation).ToPointF
         Else
             Return P1
         End If
@@ -402,14 +400,14 @@ Partial Public Class ISHGDocument
     Public Function TransformDist2d(ByVal Dist As Double, ByVal Angle As Double) As Double
         ' Splits the distance into X and Y parts so that differing X and Y scales are applied
         ' separately. Example: Dist 10, Angle 0, screen 800 over world 200 gives 10 * 4 = 40.
-        Dim dummi As Double = Dist * System.Math.Sin(Angle)
-        Dim dumma As Double = Dist * System.Math.Cos(Angle)
+        Dim distY As Double = Dist * System.Math.Sin(Angle)
+        Dim distX As Double = Dist * System.Math.Cos(Angle)
         Dim factorX As Double = pScreenWidth / pCADWidth
         Dim factorY As Double = pScreenHeight / pCADHeight
         Try
             ' Non-positive world extents give 0 instead of an infinite or NaN length.
             If pCADWidth > 0 AndAlso pCADHeight > 0 Then
-                Return System.Math.Sqrt((dumma * factorX * (dumma * factorX)) + (dummi * factorY * (dummi * factorY)))
+                Return System.Math.Sqrt((distX * factorX * (distX * factorX)) + (distY * factorY * (distY * factorY)))
             End If
         Catch ex As Exception
 
@@ -501,9 +499,7 @@ Partial Public Class ISHGDocument
             drehpt = TransformPointCAD(mp)
             Dim sp As TORTERIOPoint
             sp = TransformPointCAD(sPoint)
-            Dim p2 As TORTERIOPoint
-            p2 = TORTERIO.BeldeTo.Math.Math.RotateVector(drehpt, sp, -Rotation)
-            Return p2
+            Return TORTERIO.BeldeTo.Math.Math.RotateVector(drehpt, sp, -Rotation)
         Else
             Return TransformPointCAD(sPoint)
         End If
@@ -746,9 +742,9 @@ Partial Public Class ISHGDocument
                     If pCMDTag = "InCopy" OrElse pCMDTag = "InMove" Then
                         ' During copy and move, pCMDActiveObject holds an ArrayList. Each object
                         ' is moved by the offset from pCMDTempObj to the cursor.
-                        For Each kvp As ISHGBase In CType(pCMDActiveObject, ArrayList)
+                        For Each tObj As ISHGBase In CType(pCMDActiveObject, ArrayList)
                             Dim lp As TORTERIOPoint = pCMDTempObj
-                            kvp.MoveDelta(New TORTERIOPoint(tp.X - lp.X, tp.Y - lp.Y))
+                            tObj.MoveDelta(New TORTERIOPoint(tp.X - lp.X, tp.Y - lp.Y))
 
                         Next
                     End If

@@ -35,17 +35,17 @@ Namespace TORTERIODocuments
                 ' the Graphics is disposed.
                 Dim g As Graphics = Control.FromHandle(pMainHWND).CreateGraphics
                 Dim hdc As IntPtr = g.GetHdc()
-                Dim HorzScreenRes As Integer = Win32.GDI.GetDeviceCaps(hdc, 4)
-                Dim VertScreenRes As Integer = Win32.GDI.GetDeviceCaps(hdc, 6)
-                Dim HorzSize As Integer = Win32.GDI.GetDeviceCaps(hdc, 8)
-                Dim VertSize As Integer = Win32.GDI.GetDeviceCaps(hdc, 10)
+                Dim HorzSize As Integer = Win32.GDI.GetDeviceCaps(hdc, 4)
+                Dim VertSize As Integer = Win32.GDI.GetDeviceCaps(hdc, 6)
+                Dim HorzScreenRes As Integer = Win32.GDI.GetDeviceCaps(hdc, 8)
+                Dim VertScreenRes As Integer = Win32.GDI.GetDeviceCaps(hdc, 10)
                 g.ReleaseHdc(hdc)
                 g.Dispose()
 
                 Dim tDist2d As Double = TransformDist2d(1)
                 ' Example: values 500 and 2000 with tDist2d = 4 give 0.5 / 2000 × 4 = 0.001, so
                 ' pDisplayScale = 1000.
-                Dim relDisplaySize As Double = (HorzScreenRes / 1000) / HorzSize * tDist2d
+                Dim relDisplaySize As Double = (HorzSize / 1000) / HorzScreenRes * tDist2d
                 ' A result of 0 or less leaves pDisplayScale at 0, the same as having no window.
                 If relDisplaySize > 0 Then
                     pDisplayScale = 1 / relDisplaySize
@@ -85,7 +85,6 @@ Namespace TORTERIODocuments
         End Sub
 
         Public Sub Draw(Optional redraw As Boolean = True, Optional withoutBuffer As Boolean = False)
-            Dim tStart As Double = Microsoft.VisualBasic.DateAndTime.Timer
             Dim ViewPortCADSize As PointF = New PointF(pURCad.X - pLLCad.X, pURCad.Y - pLLCad.Y) 'Maße des ViewPorts
 
             ' Draw always creates its own BrushManager and sets it to Nothing at the end, so one
@@ -188,25 +187,23 @@ Namespace TORTERIODocuments
                             End If
                         End If
                     Next
-                    Dim iLocStart As Double = Microsoft.VisualBasic.DateAndTime.Timer
                     'Nach DrawOrder sortiern
                     Me.pGraphObjects.Sorted = False
                     Me.pGraphObjects.Sort(pDrawOrderSorter2)
                     'Externe unter-Objekte zeichen
 
-                    Dim iLocStart2 As Double = Microsoft.VisualBasic.DateAndTime.Timer
                     Try
                         ' Keys are sorted with Array.Sort, so the key text sets the call order.
                         ' Keys containing DRAW_UNDER_ run here, before the document's objects, and
                         ' all others run after them. An exception from one callback ends the pass,
                         ' and the remaining keys are skipped.
                         If pExternalDrawFunctions.Count > 0 AndAlso (pDrawRange = ISHGDocument.DrawRangesEnum.External Or pDrawRange = ISHGDocument.DrawRangesEnum.GraphicsAndExternal) Then
-                            Dim tLines(pExternalDrawFunctions.Keys.Count - 1) As String
-                            pExternalDrawFunctions.Keys.CopyTo(tLines, 0)
-                            Array.Sort(tLines)
-                            For Each tLine As String In tLines
-                                If tLine.Contains("DRAW_UNDER_") Then
-                                    pExternalDrawFunctions.Item(tLine).Invoke(Me, New ExternalDrawObjectsEventArgs(ob, pOverlayDrawMode))
+                            Dim tKeys(pExternalDrawFunctions.Keys.Count - 1) As String
+                            pExternalDrawFunctions.Keys.CopyTo(tKeys, 0)
+                            Array.Sort(tKeys)
+                            For Each tKey As String In tKeys
+                                If tKey.Contains("DRAW_UNDER_") Then
+                                    pExternalDrawFunctions.Item(tKey).Invoke(Me, New ExternalDrawObjectsEventArgs(ob, pOverlayDrawMode))
                                 End If
                             Next
                         End If
@@ -280,12 +277,12 @@ Namespace TORTERIODocuments
 
                     Try
                         If pExternalDrawFunctions.Count > 0 AndAlso (pDrawRange = ISHGDocument.DrawRangesEnum.External Or pDrawRange = ISHGDocument.DrawRangesEnum.GraphicsAndExternal) Then
-                            Dim tLines(pExternalDrawFunctions.Keys.Count - 1) As String
-                            pExternalDrawFunctions.Keys.CopyTo(tLines, 0)
-                            Array.Sort(tLines)
-                            For Each tLine As String In tLines
-                                If Not tLine.Contains("DRAW_UNDER_") Then
-                                    pExternalDrawFunctions.Item(tLine).Invoke(Me, New ExternalDrawObjectsEventArgs(ob, pOverlayDrawMode))
+                            Dim tKeys(pExternalDrawFunctions.Keys.Count - 1) As String
+                            pExternalDrawFunctions.Keys.CopyTo(tKeys, 0)
+                            Array.Sort(tKeys)
+                            For Each tKey As String In tKeys
+                                If Not tKey.Contains("DRAW_UNDER_") Then
+                                    pExternalDrawFunctions.Item(tKey).Invoke(Me, New ExternalDrawObjectsEventArgs(ob, pOverlayDrawMode))
                                 End If
                             Next
                         End If
@@ -328,13 +325,13 @@ Namespace TORTERIODocuments
                     ' tempBM are disposed only here, because without a buffer ob is the caller's
                     ' pGraphics.
                     If tempBM IsNot Nothing Then
-                        Dim hdc_BM As IntPtr = tempBM.GetHbitmap
+                        Dim hBitmap As IntPtr = tempBM.GetHbitmap
                         Dim hdcDest As IntPtr = pGraphics.GetHdc
                         Dim hdcSrc As IntPtr = BeldeTo.Win32.GDI.CreateCompatibleDC(hdcDest)
-                        BeldeTo.Win32.GDI.SelectObject(hdcSrc, hdc_BM)
+                        BeldeTo.Win32.GDI.SelectObject(hdcSrc, hBitmap)
                         BitBlt(hdcDest, 0, 0, tempBM.Width, tempBM.Height, hdcSrc, 0, 0, BLTROP)
                         BeldeTo.Win32.GDI.DeleteDC(hdcSrc)
-                        BeldeTo.Win32.GDI.DeleteObject(hdc_BM)
+                        BeldeTo.Win32.GDI.DeleteObject(hBitmap)
                         pGraphics.ReleaseHdc(hdcDest)
                         ob.Dispose()
                         tempBM.Dispose()
@@ -489,7 +486,7 @@ Namespace TORTERIODocuments
 
             'Der Ursprungspunkt des Grid's (dieser ist der Punkt P1 des ersten gezeichneten Objekts oder der Punkt(0;0)
             Dim GridBasePoint As TORTERIOPoint = m_GridBasePoint
-            Dim GridBasePointIsNull As Boolean = True
+            Dim GridBasePointNotAtOrigin As Boolean = True
 
             'Ordentlichmachen
             If Me.SelectedObjects?.Count = 1 AndAlso CType(Me.SelectedObjects(0), ISHGBase).GraphObjectType = GraphObjectType.PolyLine Then
@@ -502,10 +499,10 @@ Namespace TORTERIODocuments
                 GridBasePoint = New TORTERIOPoint(0, 0)
             End If
 
-            ' GridBasePointIsNull becomes False only at the origin. In that case the point is used
-            ' as screen pixels; otherwise it goes through TransformPointWithRotation.
+            ' At the origin the point is used as screen pixels; otherwise it goes
+            ' through TransformPointWithRotation.
             If GridBasePoint.X = 0 AndAlso GridBasePoint.Y = 0 Then
-                GridBasePointIsNull = False
+                GridBasePointNotAtOrigin = False
             End If
 
             'Rotation berücksichtigen: Transformationsmatrix abfragen und Koordinatenransformation anpassen
@@ -522,7 +519,7 @@ Namespace TORTERIODocuments
 
             'Startpunkt das Grid's
             Dim GridBasePointAsPt As PointF
-            If GridBasePointIsNull Then
+            If GridBasePointNotAtOrigin Then
                 GridBasePointAsPt = TransformPointWithRotation(GridBasePoint)
             Else
                 GridBasePointAsPt = GridBasePoint.ToPointF
@@ -749,10 +746,10 @@ Namespace TORTERIODocuments
         End Function
 
         Public Shared Function GetWindowRectF(hwnd As IntPtr) As RectangleF
-            Dim tRectangleF As RECT = New RECT()
-            Call GetWindowRect(hwnd, tRectangleF)
+            Dim tRect As RECT = New RECT()
+            Call GetWindowRect(hwnd, tRect)
             ' The RECT edges become origin plus width and height, in screen coordinates.
-            Return New System.Drawing.RectangleF(tRectangleF.left, tRectangleF.top, (tRectangleF.right - tRectangleF.left), tRectangleF.bottom - tRectangleF.top)
+            Return New System.Drawing.RectangleF(tRect.left, tRect.top, (tRect.right - tRect.left), tRect.bottom - tRect.top)
         End Function
 
         Private Function CmpVal(ByVal Val1 As Integer, ByVal Val2 As Integer, Optional ByVal Dither As Integer = 3)
