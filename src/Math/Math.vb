@@ -11,18 +11,16 @@ Public Module Math
 	''' </summary>
 	Private ActiveTol As Double = 0.001
 	''' <summary>
-	''' Equals Double.MaxValue and means no distance found yet.
+	''' Means no distance found yet.
 	''' </summary>
-	Const FarEnd As Double = 1.7976931348623157E+308
+	Const FarEnd As Double = Double.MaxValue
 	Const NearEnd As Double = 0.001
 	Const MaxCenterAngle As Double = 0.8975979010256552
 	Const Radiant As Double = 57.29577951308232
 	Const InvRadiant As Double = 0.017453292519943295
 
 	Public Function GetMidPoint(ByRef Pnt1 As TORTERIOPoint, ByRef Pnt2 As TORTERIOPoint) As TORTERIOPoint
-		Dim Ret As TORTERIOPoint = New TORTERIOPoint((Pnt1.X + Pnt2.X) / 2, (Pnt1.Y + Pnt2.Y) / 2, 0)
-
-		Return Ret
+		Return New TORTERIOPoint((Pnt1.X + Pnt2.X) / 2, (Pnt1.Y + Pnt2.Y) / 2, 0)
 
 	End Function
 
@@ -106,28 +104,28 @@ Public Module Math
 			Err.Clear()
 			On Error GoTo err_Renamed
 
-			Dim x_1 As Double = CType(tVertizes.Item(0), TORTERIOPoint).X
+			Dim x_0 As Double = CType(tVertizes.Item(0), TORTERIOPoint).X
 			Dim y_0 As Double = CType(tVertizes.Item(I), TORTERIOPoint).Y
 
 			' Each term is x_I·(y_(I−1) − y_(I+1)), and the last vertex wraps to vertex 0. For the
 			' unit square (0,0),(1,0),(1,1),(0,1) the terms are −1, −1 and 0, giving |−2/2| = 1.
 			For I = 1 To tVertizes.Count - 1
-				Dim x_col As Double
-				Dim y_col As Double
-				Dim y_row As Double
+				Dim x_cur As Double
+				Dim y_prev As Double
+				Dim y_next As Double
 
 
 				If I = (tVertizes.Count - 1) Then
-					x_col = CType(tVertizes.Item(I), TORTERIOPoint).X - x_1
-					y_col = CType(tVertizes.Item(I - 1), TORTERIOPoint).Y - y_0
-					y_row = CType(tVertizes.Item(0), TORTERIOPoint).Y - y_0
+					x_cur = CType(tVertizes.Item(I), TORTERIOPoint).X - x_0
+					y_prev = CType(tVertizes.Item(I - 1), TORTERIOPoint).Y - y_0
+					y_next = CType(tVertizes.Item(0), TORTERIOPoint).Y - y_0
 				Else
-					x_col = CType(tVertizes.Item(I), TORTERIOPoint).X - x_1
-					y_col = CType(tVertizes.Item(I - 1), TORTERIOPoint).Y - y_0
-					y_row = CType(tVertizes.Item(I + 1), TORTERIOPoint).Y - y_0
+					x_cur = CType(tVertizes.Item(I), TORTERIOPoint).X - x_0
+					y_prev = CType(tVertizes.Item(I - 1), TORTERIOPoint).Y - y_0
+					y_next = CType(tVertizes.Item(I + 1), TORTERIOPoint).Y - y_0
 				End If
 
-				Area = Area + (x_col * (y_col - y_row))
+				Area = Area + (x_cur * (y_prev - y_next))
 
 			Next I
 
@@ -148,23 +146,22 @@ err_Renamed:
 
 	Public Function PointInArea(ByVal tPoint As TORTERIOPoint, ByVal tVertizes() As TORTERIOPoint) As Integer
 		Dim I As Integer
-		Dim x_col As Double
+		Dim angleSum As Double
 
 		Dim dR(tVertizes.Length - 1) As Double
-		Dim sum_R(tVertizes.Length - 1) As Double
+		Dim angles(tVertizes.Length - 1) As Double
 
-		x_col = 0.0#
+		angleSum = 0.0#
 
 		For I = 0 To tVertizes.Length - 1
-			sum_R(I) = AngleFromXAxis(tPoint, tVertizes(I))
+			angles(I) = AngleFromXAxis(tPoint, tVertizes(I))
 		Next
 
 		For I = 0 To tVertizes.Length - 1
 			If I = (tVertizes.Length - 1) Then
-				Dim dR_Col As Double = sum_R(0) - sum_R(I)
-				dR(I) = dR_Col
+				dR(I) = angles(0) - angles(I)
 			Else
-				dR(I) = sum_R(I + 1) - sum_R(I)
+				dR(I) = angles(I + 1) - angles(I)
 			End If
 
 			' Folding each step into (−π, π] keeps a jump across the 0/2π seam of AngleFromXAxis
@@ -172,16 +169,16 @@ err_Renamed:
 			If dR(I) <= -System.Math.PI Then dR(I) += 2.0 * System.Math.PI
 			If dR(I) > System.Math.PI Then dR(I) -= 2.0 * System.Math.PI
 
-			x_col += dR(I)
+			angleSum += dR(I)
 		Next
 
 		' After dividing by π one full turn reads as 2. A point inside a simple polygon gives ±2,
 		' and an outside point gives about 0.
-		x_col = x_col / System.Math.PI
+		angleSum = angleSum / System.Math.PI
 
-		If System.Math.Abs(x_col) < 0.01 Then
+		If System.Math.Abs(angleSum) < 0.01 Then
 			Return 0 'außen
-		ElseIf System.Math.Abs(System.Math.Round(x_col, 6)) Mod 2 < 0.01 Then
+		ElseIf System.Math.Abs(System.Math.Round(angleSum, 6)) Mod 2 < 0.01 Then
 			Return 1 'innen
 		Else
 			Return 0 'außen (Winkelsumme nicht erhalten)
@@ -199,10 +196,10 @@ err_Renamed:
 		If Not isReadonly Or Ret Is Nothing Then
 			Dim annPnts As New List(Of TORTERIOPoint)
 
-			Dim PreasPnts() As TORTERIOPoint = Extends(points)
+			Dim extentPnts() As TORTERIOPoint = Extends(points)
 			'2.1 zuerst sollen mittelpunkte von randstrecken ermittelt werden
 
-			Dim maxLenght As Double = GetDist2d(PreasPnts(0), PreasPnts(1))
+			Dim maxLenght As Double = GetDist2d(extentPnts(0), extentPnts(1))
 
 			' The cast length is the bounding-box diagonal, so each normal reaches past the
 			' polygon.
@@ -312,32 +309,31 @@ err_Renamed:
 	''' points return 0 because no branch assigns the result.
 	''' </summary>
 	Public Function AngleFromXAxis(ByVal p1 As TORTERIOPoint, ByVal p2 As TORTERIOPoint) As Double
+		Dim tDeltaX As Double
 		Dim tDeltaY As Double
-		Dim tDeltaHyp As Double
 
-		' Despite the names, tDeltaY holds the X difference and tDeltaHyp the Y difference.
-		tDeltaY = (p2.X - p1.X)
-		tDeltaHyp = (p2.Y - p1.Y)
+		tDeltaX = (p2.X - p1.X)
+		tDeltaY = (p2.Y - p1.Y)
 
 		' Atan only covers (−π/2, π/2), and the branches below shift it by quadrant. A step of
 		' (−1, −1) gives π/4 + π = 5π/4.
-		If (tDeltaY <> 0.0#) Then
-			AngleFromXAxis = System.Math.Atan(tDeltaHyp / tDeltaY)
+		If (tDeltaX <> 0.0#) Then
+			AngleFromXAxis = System.Math.Atan(tDeltaY / tDeltaX)
 		End If
 
-		If (tDeltaY = 0.0# And tDeltaHyp > 0.0#) Then
+		If (tDeltaX = 0.0# And tDeltaY > 0.0#) Then
 			AngleFromXAxis = (System.Math.PI / 2.0)
-		ElseIf (tDeltaY = 0.0 And tDeltaHyp < 0.0) Then
+		ElseIf (tDeltaX = 0.0 And tDeltaY < 0.0) Then
 			AngleFromXAxis = (3 * System.Math.PI / 2.0)
-		ElseIf (tDeltaHyp = 0.0 And tDeltaY < 0.0) Then
+		ElseIf (tDeltaY = 0.0 And tDeltaX < 0.0) Then
 			AngleFromXAxis = System.Math.PI
-		ElseIf (tDeltaY > 0.0 And tDeltaHyp > 0.0) Then
+		ElseIf (tDeltaX > 0.0 And tDeltaY > 0.0) Then
 			AngleFromXAxis = AngleFromXAxis
-		ElseIf (tDeltaY < 0.0 And tDeltaHyp > 0.0) Then
+		ElseIf (tDeltaX < 0.0 And tDeltaY > 0.0) Then
 			AngleFromXAxis = (System.Math.PI + AngleFromXAxis)
-		ElseIf (tDeltaY < 0.0 And tDeltaHyp < 0.0) Then
+		ElseIf (tDeltaX < 0.0 And tDeltaY < 0.0) Then
 			AngleFromXAxis = (System.Math.PI + AngleFromXAxis)
-		ElseIf (tDeltaY > 0.0 And tDeltaHyp < 0.0) Then
+		ElseIf (tDeltaX > 0.0 And tDeltaY < 0.0) Then
 			AngleFromXAxis = (2 * System.Math.PI + AngleFromXAxis)
 		End If
 
@@ -345,30 +341,30 @@ err_Renamed:
 	End Function
 
 	Public Function AngleFromXAxisPointF(ByVal p1 As System.Drawing.PointF, ByVal p2 As System.Drawing.PointF) As Double
+		Dim tDeltaX As Double
 		Dim tDeltaY As Double
-		Dim tDeltaHyp As Double
 		Dim AngleFromXAxis As Double
 
-		tDeltaY = (p2.X - p1.X)
-		tDeltaHyp = (p2.Y - p1.Y)
+		tDeltaX = (p2.X - p1.X)
+		tDeltaY = (p2.Y - p1.Y)
 
-		If (tDeltaY <> 0.0#) Then
-			AngleFromXAxis = System.Math.Atan(tDeltaHyp / tDeltaY)
+		If (tDeltaX <> 0.0#) Then
+			AngleFromXAxis = System.Math.Atan(tDeltaY / tDeltaX)
 		End If
 
-		If (tDeltaY = 0.0# And tDeltaHyp > 0.0#) Then
+		If (tDeltaX = 0.0# And tDeltaY > 0.0#) Then
 			AngleFromXAxis = (System.Math.PI / 2.0)
-		ElseIf (tDeltaY = 0.0 And tDeltaHyp < 0.0) Then
+		ElseIf (tDeltaX = 0.0 And tDeltaY < 0.0) Then
 			AngleFromXAxis = (3 * System.Math.PI / 2.0)
-		ElseIf (tDeltaHyp = 0.0 And tDeltaY < 0.0) Then
+		ElseIf (tDeltaY = 0.0 And tDeltaX < 0.0) Then
 			AngleFromXAxis = System.Math.PI
-		ElseIf (tDeltaY > 0.0 And tDeltaHyp > 0.0) Then
+		ElseIf (tDeltaX > 0.0 And tDeltaY > 0.0) Then
 			AngleFromXAxis = AngleFromXAxis
-		ElseIf (tDeltaY < 0.0 And tDeltaHyp > 0.0) Then
+		ElseIf (tDeltaX < 0.0 And tDeltaY > 0.0) Then
 			AngleFromXAxis = (System.Math.PI + AngleFromXAxis)
-		ElseIf (tDeltaY < 0.0 And tDeltaHyp < 0.0) Then
+		ElseIf (tDeltaX < 0.0 And tDeltaY < 0.0) Then
 			AngleFromXAxis = (System.Math.PI + AngleFromXAxis)
-		ElseIf (tDeltaY > 0.0 And tDeltaHyp < 0.0) Then
+		ElseIf (tDeltaX > 0.0 And tDeltaY < 0.0) Then
 			AngleFromXAxis = (2 * System.Math.PI + AngleFromXAxis)
 		End If
 
@@ -570,7 +566,7 @@ err_Renamed:
 
 
 		Next
-		Return CInt(tCount)
+		Return tCount
 	End Function
 
 	''' <summary>
