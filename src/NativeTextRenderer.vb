@@ -424,7 +424,7 @@ As Boolean
             End If
 
             SetWorldTransform(Me._hdc, xfrm)
-            Dim p2 As Integer = SelectObject(Me._hdc, hFont)
+            Dim previousFont As Integer = SelectObject(Me._hdc, hFont)
 
             If shadow Then
                 ' An omitted shadowColor arrives as an empty Color and is replaced by white.
@@ -441,11 +441,11 @@ As Boolean
                     pMt.Y / scaleY / globalFactor * Me.pMapModeCorrectionY, str, str.Length)
 
             ' Reset so later GDI calls on this HDC are not scaled.
-            SetWorldTransform(Me._hdc, New XFORM(New Drawing.Drawing2D.Matrix))
+            SetWorldTransform(Me._hdc, XFormIdentity)
 
             ' The font is deselected before DeleteObject, because GDI must not delete an
             ' object still selected into a DC.
-            SelectObject(Me._hdc, p2)
+            SelectObject(Me._hdc, previousFont)
 
             DeleteObject(hFont)
         End If
@@ -509,7 +509,7 @@ As Boolean
             ' Append order: scale first, then rotate by rotation degrees about the device
             ' point pMt, so the anchor stays put while the text turns around it.
             neoXFormMat.Scale(scaleX * breitenFaktor * deltaScale, scaleY * deltaScale, System.Drawing.Drawing2D.MatrixOrder.Append)
-            neoXFormMat.RotateAt(rotation, New PointF(pMt.X, pMt.Y), System.Drawing.Drawing2D.MatrixOrder.Append)
+            neoXFormMat.RotateAt(rotation, pMt, System.Drawing.Drawing2D.MatrixOrder.Append)
 
             Dim xfrm As New XFORM(neoXFormMat)
 
@@ -630,7 +630,7 @@ As Boolean
         Dim fontDef As String = ""
         Try
 
-            Dim fontHeight As Double
+            Dim escapement As Double
             Dim fontWidth As Double = 0
 
             fontDef = Me.GetFontDefAsString(font)
@@ -647,13 +647,13 @@ As Boolean
 
             iConstantFontHeight *= Me.pMapModeCorrectionX
 
-            ' Holds the escapement in tenths of a degree: rotation 45 gives 450.
-            fontHeight = rotation * 10
+            ' In tenths of a degree: rotation 45 gives 450.
+            escapement = rotation * 10
 
             resultFontHeight = -iConstantFontHeight
             ' A negative height asks GDI to match the character height rather than the cell
             ' height.
-            hFont = Me.CreateFont(font, -iConstantFontHeight, fontWidth, fontHeight)
+            hFont = Me.CreateFont(font, -iConstantFontHeight, fontWidth, escapement)
 
         Catch ex As Exception
             LogHandler.LogError(GetType(NativeTextRenderer), "Error while get hFont from font." & vbNewLine & fontDef, ex)
@@ -673,15 +673,12 @@ As Boolean
     ''' constructor throw.
     ''' </summary>
     Public Shared Function GetFontSize(ByVal font As Font) As Single
-        Dim ft1 As Font
-        ft1 = font
-
         Dim fontSize As Single = font.Size
         Dim charHeight As Double
         Dim faktor As Double = 0
         Dim iStep As Integer = 1
 
-        charHeight = NativeTextRenderer.GetCharHeight(ft1, "A")
+        charHeight = NativeTextRenderer.GetCharHeight(font, "A")
 
         Do While System.Math.Abs(font.Size - charHeight) > 0.001 And iStep < 10
             faktor = font.Size / charHeight
@@ -804,10 +801,10 @@ As Boolean
     ''' </summary>
     Private Function GetTextMetrics(ByVal hFont As IntPtr) As TEXTMETRIC
         ' select the hFont into the current device context
-        Dim test As New TEXTMETRIC
+        Dim tm As New TEXTMETRIC
         SelectObject(Me._hdc, hFont)
-        GetTextMetrics(Me._hdc, test)
-        Return test
+        GetTextMetrics(Me._hdc, tm)
+        Return tm
     End Function
 
     Private Function GetTextMetrics(ByVal font As Font, _
