@@ -199,7 +199,7 @@ Namespace TORTERIOGraphObjects
                     ' CInt rounds the difference between minor and main angle to whole degrees,
                     ' for example 269.6 becomes 270. It is only used below to detect a
                     ' quarter-turn offset of -90 or 270.
-                    Dim farc = CInt(pMinorAngle - pMainAngle)
+                    Dim minorAngleOffset = CInt(pMinorAngle - pMainAngle)
 
                     Dim rotateAngle = 0
                     Dim m3 As Matrix3 = MyBase.Matrix
@@ -231,7 +231,7 @@ Namespace TORTERIOGraphObjects
 
                         ' When the minor angle lies a quarter turn before the main angle, the
                         ' start angle is moved on by 270 degrees.
-                        If farc = -90 OrElse farc = 270 Then
+                        If minorAngleOffset = -90 OrElse minorAngleOffset = 270 Then
                             arcStartAngle += 270
                         End If
 
@@ -296,7 +296,7 @@ Namespace TORTERIOGraphObjects
 
                             ' The ellipse's own rotation turns around the centre in screen
                             ' coordinates. It is applied after the matrix rotation.
-                            ioDeltaTransform.RotateAt(-arcRotation, New PointF(screenCenter.X, screenCenter.Y))
+                            ioDeltaTransform.RotateAt(-arcRotation, screenCenter)
 
                             g.Transform = ioDeltaTransform
 

@@ -348,9 +348,9 @@ Namespace TORTERIOGraphObjects
                 If Not ExtendError() Then
                     Dim _Extends() As PointF = ExtendsScreen()
                     If Not _Extends Is Nothing Then
-                        Dim halfPoint As TORTERIOPoint = TORTERIOPoint.FromPointF(Document.TransformPoint(Me))
+                        Dim screenInsertionPoint As TORTERIOPoint = TORTERIOPoint.FromPointF(Document.TransformPoint(Me))
                         For i As Integer = 0 To _Extends.Length - 1
-                            _Extends(i) = TORTERIO.BeldeTo.Math.Math.RotateVector(halfPoint, TORTERIOPoint.FromPointF(_Extends(i)), TORTERIO.BeldeTo.Math.Math.DegreeToRad(Rotation)).ToPointF
+                            _Extends(i) = TORTERIO.BeldeTo.Math.Math.RotateVector(screenInsertionPoint, TORTERIOPoint.FromPointF(_Extends(i)), TORTERIO.BeldeTo.Math.Math.DegreeToRad(Rotation)).ToPointF
                         Next
                         Dim diff As Single = 2
                         Dim newRect() As PointF = New PointF(3) {}
@@ -359,7 +359,7 @@ Namespace TORTERIOGraphObjects
                         newRect(2) = New PointF(_Extends(2).X + diff, _Extends(2).Y - diff)
                         newRect(3) = New PointF(_Extends(3).X - diff, _Extends(3).Y - diff)
                         For i As Integer = 0 To _Extends.Length - 1
-                            newRect(i) = TORTERIO.BeldeTo.Math.Math.RotateVector(halfPoint, TORTERIOPoint.FromPointF(newRect(i)), TORTERIO.BeldeTo.Math.Math.DegreeToRad(-Rotation)).ToPointF
+                            newRect(i) = TORTERIO.BeldeTo.Math.Math.RotateVector(screenInsertionPoint, TORTERIOPoint.FromPointF(newRect(i)), TORTERIO.BeldeTo.Math.Math.DegreeToRad(-Rotation)).ToPointF
                         Next
                         Using tBrush As New SolidBrush(Color.FromArgb(128, 200, 0, 0)), tPen As New Pen(Color.Red, 2)
                             g.FillPolygon(tBrush, newRect)
@@ -596,8 +596,6 @@ Namespace TORTERIOGraphObjects
         '========================================================================================
         Public Overrides Sub RemoveChild(ByVal Child As ISHGBase)
 
-            ' pChilds is created only in AddChild, so at least one child must have been added
-            ' first.
             pChilds.Remove(Child.Name)
             SetAEInfo()
 

@@ -241,9 +241,7 @@ Namespace TORTERIOGraphObjects
             Dim result = Document.AddScriptIcon(CopyName(Name, 0), New TORTERIOPoint(X, Y), ScriptName)
             ' Copying during a rotation carries the pending delta into the copy's rotation.
             result.Rotation = Rotation
-            Dim _ISHGBase As ISHGBase = result
-            CopyBase(_ISHGBase)
-            result = _ISHGBase
+            CopyBase(result)
             Return result
         End Function
 
