@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
-Imports TORTERIO.TORTERIOCollections
 
 Public Class DocumentTests
 

@@ -1,5 +1,3 @@
-Imports TORTERIO.BeldeTo.TORTERIOLayers
-
 Public Class DrawingTests
 
     <Fact>

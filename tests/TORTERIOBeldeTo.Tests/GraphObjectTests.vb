@@ -124,10 +124,10 @@ Public Class GraphObjectTests
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Rotate, New Object() {tDoc.GripPoints(0)})
         Dim tForm As Form = Application.OpenForms.OfType(Of FRotateGraphObject)().Single()
         Assert.True(tDoc.GraphObjects.ContainsKey("AnglePoly"))
-        Dim tValue As NumericUpDown = tForm.Controls.OfType(Of NumericUpDown)().Single()
-        tValue.Value = 45
+        Dim tAngleInput As NumericUpDown = tForm.Controls.OfType(Of NumericUpDown)().Single()
+        tAngleInput.Value = 45
         Render(tDoc)
-        tValue.Value = 90
+        tAngleInput.Value = 90
         ' The preview draws the block at the second angle: its bottom edge now points up.
         Dim tBitmap As Bitmap = Render(tDoc)
         Assert.True(InkAt(tBitmap, tDoc, 50, 58))
@@ -265,7 +265,7 @@ Public Class GraphObjectTests
 
         tDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Rotate, New Object() {tDoc.GripPoints(0)})
         Dim tForm As Form = Application.OpenForms.OfType(Of FRotateGraphObject)().Single()
-        CType(tForm.Controls.OfType(Of NumericUpDown)().Single(), NumericUpDown).Value = 90
+        tForm.Controls.OfType(Of NumericUpDown)().Single().Value = 90
         Assert.True(tIcon.InRotate)
         tForm.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
         Assert.Equal(90, tIcon.Rotation)

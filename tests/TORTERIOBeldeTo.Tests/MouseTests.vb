@@ -153,12 +153,12 @@ Public Class MouseTests
     End Sub
 
     <Theory>
-    <InlineData("Area", True, False, False)>
-    <InlineData("FilledArea", True, True, False)>
-    <InlineData("Mea_PolyLine", False, False, True)>
-    <InlineData("Mea_Angle", False, False, True)>
-    <InlineData("Mea_Area", True, False, True)>
-    <InlineData("Mea_AreaFilled", True, True, True)>
+    <InlineData(ISHGDocument.DrawCommands.Area, True, False, False)>
+    <InlineData(ISHGDocument.DrawCommands.FilledArea, True, True, False)>
+    <InlineData(ISHGDocument.DrawCommands.Mea_PolyLine, False, False, True)>
+    <InlineData(ISHGDocument.DrawCommands.Mea_Angle, False, False, True)>
+    <InlineData(ISHGDocument.DrawCommands.Mea_Area, True, False, True)>
+    <InlineData(ISHGDocument.DrawCommands.Mea_AreaFilled, True, True, True)>
     Public Sub AreaAndMeasuringCommandsSetTheirFlags(ByVal command As String, ByVal closed As Boolean, ByVal filled As Boolean, ByVal measured As Boolean)
         Dim tDoc As ISHGDocument = NewDocument()
         tDoc.ExcecuteCmd(command)
