@@ -74,7 +74,7 @@ static void *new_handle(int kind, int32_t height)
     return (void *)h;
 }
 
-/* The table entry of a live handle we made, or NULL for anything else. */
+/* The table entry of a live handle we made, or -1 for anything else. */
 static int find_obj(void *obj)
 {
     uintptr_t h = (uintptr_t)obj;
